@@ -101,7 +101,7 @@ namespace JaldaRel.StoreProvider
 
             try //we try to find pst store
             {
-                store = FTOutlookProvider.LogonPSTStore(ref rdoSession, leftStorePath, TxStoreKind.KindUnicode,
+                store = FTOutlookProvider.LogonPSTStore(ref rdoSession, leftStorePath, TxStoreKind.skPstUnicode,
                     null, ref error, savePassword, true, false, skipPassworded);
             }
             catch (Exception) { }
@@ -123,7 +123,7 @@ namespace JaldaRel.StoreProvider
                     store = FTOutlookProvider.GetExchangeStore(ref rdoSession, leftStorePath);
                     if (store != null) break;
 
-                    store = FTOutlookProvider.LogonPSTStore(ref rdoSession, leftStorePath, TxStoreKind.KindUnicode,
+                    store = FTOutlookProvider.LogonPSTStore(ref rdoSession, leftStorePath, TxStoreKind.skPstUnicode,
                         null, ref error, savePassword, true, false, skipPassworded);
                     if (store != null) break;
                 }
@@ -136,44 +136,6 @@ namespace JaldaRel.StoreProvider
                 return null;
             }
             return store;
-        }
-
-        private static PstStore? GetPSTStore(string pstPath)
-        {
-            try
-            {
-                var c = FTOutlookProvider.GetStoreInfo(pstPath);
-                if (c == null)
-                {
-                    return null;
-                }
-                var temp = c.Value;
-                if (temp.StoreKind == FTOutlookProvider.FTStoreKind.Unknown)
-                {
-                    return null;
-                }
-                temp = c.Value;
-                if (!string.IsNullOrEmpty(temp.Name))
-                {
-                    PstStore store;
-                    temp = c.Value;
-                    store.EntryID = temp.EntryID;
-                    temp = c.Value;
-                    store.Name = temp.Name;
-                    store.Path = pstPath;
-                    temp = c.Value;
-                    // IsExchange is true for the Personal and Public kinds only. A store with no
-                    // name yields null, as does any exception.
-                    store.IsExchange = temp.StoreKind == FTOutlookProvider.FTStoreKind.Personal ||
-                                       temp.StoreKind == FTOutlookProvider.FTStoreKind.Public;
-                    return store;
-                }
-            }
-            catch (Exception)
-            {
-            }
-
-            return null;
         }
 
         public IEnumerable<string> GetOstStores(string leftRootPath, List<string> ignoredFolders, bool excludeNetworkStores)
@@ -239,7 +201,6 @@ namespace JaldaRel.StoreProvider
                 filterstatus = true;
             }
             FTLog.Debug(string.Format("Logging to store from source path: Store Path={0} Filters={1} ", srcStorePath, filterstatus));
-            SyncErrors.FoundFiles++;
             if (string.IsNullOrEmpty(srcStorePath))
             {
                 FTLog.Debug(string.Format("Left Store Path is empty: skipping."));
@@ -282,12 +243,12 @@ namespace JaldaRel.StoreProvider
 
             if (sourceMetaData == null) // nothing on store file or trying to read store file failed
             {
-                var session = new RDOSessionClass();
+                RDOSession session = new RDOSessionClass();
                 RDOStore rdoStore = null;
                 // first try PST store
                 try
                 {
-                    rdoStore = FTOutlookProvider.LogonPSTStore(ref session, srcStorePath, TxStoreKind.KindUnicode,
+                    rdoStore = FTOutlookProvider.LogonPSTStore(ref session, srcStorePath, TxStoreKind.skPstUnicode,
                                                                     null, ref nerr, savePassword, true, false, skipPassworded);
                 }
                 catch (Exception)
@@ -307,15 +268,15 @@ namespace JaldaRel.StoreProvider
                 // the runtime wrappers from this first logon go before the same file is opened
                 // again below.
                 if (session != null && session.LoggedOn) session.Logoff();
-                if (rdoStore != null) Marshal.FinalReleaseComObject(rdoStore);
-                if (session != null) Marshal.FinalReleaseComObject(session);
+                if (rdoStore != null) FTComObjects.ReleaseComObject(rdoStore);
+                if (session != null) FTComObjects.ReleaseComObject(session);
                 GC.Collect();
                 GC.WaitForPendingFinalizers();
                 GC.Collect();
                 GC.WaitForPendingFinalizers();
             }
 
-            var MetaData = StoreMetaUtils.GetMetaDataForFile(srcStorePath, MetaDataLocation.FileWithExtension);
+            var MetaData = StoreMetaUtils.GetMetaDataForFile(srcStorePath, MetaDataLocation.MetaFile);
             // Pairing is tried in order: metadata read from the store, then the side file next to
             // it, then the GUID kept in the database. If none of them is found, the store gets a
             // new GUID and no destination.
@@ -342,10 +303,7 @@ namespace JaldaRel.StoreProvider
                 }
 
                 destMetaData = StoreMetaUtils.FindDestinationStoreFile(ref MetaData, rightRootPath, srcStorePath);
-                if (destMetaData != null)
-                {
-                    sourceMetaData = MetaData;
-                }
+                sourceMetaData = MetaData;
             }
             else
             {
@@ -414,12 +372,12 @@ namespace JaldaRel.StoreProvider
                 //We create metadata for destination store
                 destMetaData = StoreMetaUtils.GenerateDestMetaData(ref sourceMetaData);
             }
-            var session1 = new RDOSessionClass();
+            RDOSession session1 = new RDOSessionClass();
             RDOStore rdoStore1 = null;
             // first try PST store
             try
             {
-                rdoStore1 = FTOutlookProvider.LogonPSTStore(ref session1, srcStorePath, TxStoreKind.KindUnicode,
+                rdoStore1 = FTOutlookProvider.LogonPSTStore(ref session1, srcStorePath, TxStoreKind.skPstUnicode,
                                                             null, ref nerr, savePassword, true, false, skipPassworded);
             }
             catch (Exception)
@@ -447,14 +405,14 @@ namespace JaldaRel.StoreProvider
                 // session1. The session2 created above is replaced in this case.
                 if (ispst2)
                 {
-                    rdoStore2 = FTOutlookProvider.AddPSTStoreToSession(ref session1, destStorePath, TxStoreKind.KindUnicode, rdoStore1.Name, ref nerr, savePassword, false, false, false);
+                    rdoStore2 = FTOutlookProvider.AddPSTStoreToSession(ref session1, destStorePath, TxStoreKind.skPstUnicode, rdoStore1.Name, ref nerr, savePassword, false, false, false);
                     session2 = session1;
 
 
                 }
                 else
                 {
-                    rdoStore2 = FTOutlookProvider.LogonPSTStore(ref session2, destStorePath, TxStoreKind.KindUnicode,
+                    rdoStore2 = FTOutlookProvider.LogonPSTStore(ref session2, destStorePath, TxStoreKind.skPstUnicode,
                                                              rdoStore1.Name, ref nerr, savePassword, false, false, false);
 
                 }
@@ -464,7 +422,7 @@ namespace JaldaRel.StoreProvider
             {
                 if (ispst2)
                 {
-                    rdoStore2 = FTOutlookProvider.AddPSTStoreToSession(ref session1, destStorePath, TxStoreKind.KindUnicode, rdoStore1.Name, ref nerr, savePassword, false, false, false);
+                    rdoStore2 = FTOutlookProvider.AddPSTStoreToSession(ref session1, destStorePath, TxStoreKind.skPstUnicode, rdoStore1.Name, ref nerr, savePassword, false, false, false);
                     session2 = session1;
 
 
@@ -473,7 +431,7 @@ namespace JaldaRel.StoreProvider
                 {
                     // The backup file does not exist yet at this point. A non-null store here
                     // counts as a new backup.
-                    rdoStore2 = FTOutlookProvider.LogonPSTStore(ref session2, destStorePath, TxStoreKind.KindUnicode,
+                    rdoStore2 = FTOutlookProvider.LogonPSTStore(ref session2, destStorePath, TxStoreKind.skPstUnicode,
                                                              rdoStore1.Name, ref nerr, savePassword, false, false, false);
                 } if (rdoStore2 != null)
                 {
@@ -510,7 +468,7 @@ namespace JaldaRel.StoreProvider
                 }
                 try
                 {
-                    StoreMetaUtils.SetMetaDataForFile(destStorePath, destMetaData, MetaDataLocation.FileOnDisk);
+                    StoreMetaUtils.SetMetaDataForFile(destStorePath, destMetaData, MetaDataLocation.NTFSStream);
                 }
                 catch (Exception ex)
                 {
@@ -614,7 +572,7 @@ namespace JaldaRel.StoreProvider
                     // An OST backup is named after its store name and placed in the folder that
                     // holds leftRootPath, not under rightRootPath.
                     retval = Path.Combine(Path.GetDirectoryName(leftRootPath),
-                        FTOutlookProvider.GetStoreName(srcStorePath) + extension);
+                        FTOutlookProvider.GetPSTDisplayName(srcStorePath) + extension);
                 }
                 else
                     retval = GetRightStorePath(srcStorePath, leftRootPath, rightRootPath, srcStorePath);

@@ -1898,10 +1898,10 @@ namespace JaldaRel.Helpers
 					sessionTmp.Logoff();
 
 				if (storeExchange != null)
-					Marshal.FinalReleaseComObject(storeExchange);
+					FTComObjects.ReleaseComObject(storeExchange);
 
 				if (sessionTmp != null)
-					Marshal.FinalReleaseComObject(sessionTmp);
+					FTComObjects.ReleaseComObject(sessionTmp);
 			}
 
 			return new FTStoreInfo { Name = name, EntryID = entryID, Password = hasPassword, StoreKind = kind, StorePath = path };

@@ -4,6 +4,10 @@ using JaldaRel.Texts;
 
 namespace JaldaRel.Helpers
 {
+    /// <summary>
+    /// Password prompt for a source or destination archive. Set FileName and isSourcePst before
+    /// showing it, and read Password after OK.
+    /// </summary>
     public class FormLogOn : Form
     {
         public string FileName { get; set; }
@@ -23,6 +27,11 @@ namespace JaldaRel.Helpers
             LabelPassword.Text = FormLogonTexts.LabelPasswordText;
         }
 
+        /// <summary>
+        /// KeyPreview lets the form see Return and Escape while the text box has focus. Return runs
+        /// the OK handler first, because setting DialogResult alone would not copy the typed
+        /// password.
+        /// </summary>
         private void FormLogon_KeyDown(object sender, KeyEventArgs e)
         {
             switch (e.KeyCode)
@@ -37,6 +46,9 @@ namespace JaldaRel.Helpers
             }
         }
 
+        /// <summary>
+        /// Values are copied only on OK, so a cancel leaves Password as it was.
+        /// </summary>
         private void ButtonOK_Click(object sender, EventArgs e)
         {
             Password = TextBoxPass.Text;
@@ -45,7 +57,15 @@ namespace JaldaRel.Helpers
 
         private void FormLogon_Load(object sender, EventArgs e)
         {
-            this.Text = FormLogonTexts.FormTitleEnterprise;
+            if (ProductLicensing.ActivationStatus() == Activationstatus.EnterpriseVersion)
+            {
+                this.Text = FormLogonTexts.FormTitleEnterprise;
+            }
+            else
+            {
+                this.Text = FormLogonTexts.Title;
+            }
+
             if (isSourcePst)
             {
                 LabelDescription.Text = string.Format(FormLogonTexts.LabelDescriptionSource, FileName);
@@ -57,6 +77,9 @@ namespace JaldaRel.Helpers
             TextBoxPass.Focus();
         }
 
+        /// <summary>
+        /// AutoSize lets a long file name widen the form, so it is centred again after each resize.
+        /// </summary>
         private void FormLogon_SizeChanged(object sender, EventArgs e)
         {
             CenterToScreen();

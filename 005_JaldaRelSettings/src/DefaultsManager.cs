@@ -119,32 +119,32 @@ namespace JaldaRel.Settings
 
             Insert("RetryInterval", 5);
 
-            Insert("Connection[LAN]\\UsagePercentMaxValue", 70);
+            Insert("Connection[Lan]\\UsagePercentMaxValue", 70);
             // For this and the other connection entries, a second argument replaces the first only
             // in the free edition. Here both editions skip the connection test on LAN.
-            Insert("Connection[LAN]\\RunConnectionTest", false, true);
-            Insert("Connection[LAN]\\PingMaxValue", 300);
-            Insert("Connection[LAN]\\BackupSizeThreshold", 500);
-            Insert("Connection[LAN]\\EstTimeMaxValueBelowThreshold", 60);
-            Insert("Connection[LAN]\\EstTimeMaxValueOverThreshold", 120);
+            Insert("Connection[Lan]\\RunConnectionTest", false, true);
+            Insert("Connection[Lan]\\PingMaxValue", 300);
+            Insert("Connection[Lan]\\BackupSizeThreshold", 500);
+            Insert("Connection[Lan]\\EstTimeMaxValueBelowThreshold", 60);
+            Insert("Connection[Lan]\\EstTimeMaxValueOverThreshold", 120);
             // The pro edition uses Manual on LAN, while the free edition always uses Never for
             // every connection type.
-            Insert("Connection[LAN]\\SkipBackup", SkipBackup.Manual, SkipBackup.Never);
-            Insert("Connection[LAN]\\RetryTimes", 3);
-            Insert("Connection[LAN]\\RetryInterval", 5);
-            Insert("Connection[LAN]\\IPRange", new List<string>());
+            Insert("Connection[Lan]\\SkipBackup", SkipBackup.Manual, SkipBackup.Never);
+            Insert("Connection[Lan]\\RetryTimes", 3);
+            Insert("Connection[Lan]\\RetryInterval", 5);
+            Insert("Connection[Lan]\\IPRange", new List<string>());
 
-            Insert("Connection[WAN]\\UsagePercentMaxValue", 70);
+            Insert("Connection[Wan]\\UsagePercentMaxValue", 70);
             // WAN is the only type whose connection test is on by default in the pro edition.
-            Insert("Connection[WAN]\\RunConnectionTest", true, true);
-            Insert("Connection[WAN]\\PingMaxValue", 300);
-            Insert("Connection[WAN]\\BackupSizeThreshold", 500);
-            Insert("Connection[WAN]\\EstTimeMaxValueBelowThreshold", 60);
-            Insert("Connection[WAN]\\EstTimeMaxValueOverThreshold", 120);
-            Insert("Connection[WAN]\\SkipBackup", SkipBackup.Never, SkipBackup.Never);
-            Insert("Connection[WAN]\\RetryTimes", 3);
-            Insert("Connection[WAN]\\RetryInterval", 5);
-            Insert("Connection[WAN]\\IPRange", new List<string>());
+            Insert("Connection[Wan]\\RunConnectionTest", true, true);
+            Insert("Connection[Wan]\\PingMaxValue", 300);
+            Insert("Connection[Wan]\\BackupSizeThreshold", 500);
+            Insert("Connection[Wan]\\EstTimeMaxValueBelowThreshold", 60);
+            Insert("Connection[Wan]\\EstTimeMaxValueOverThreshold", 120);
+            Insert("Connection[Wan]\\SkipBackup", SkipBackup.Never, SkipBackup.Never);
+            Insert("Connection[Wan]\\RetryTimes", 3);
+            Insert("Connection[Wan]\\RetryInterval", 5);
+            Insert("Connection[Wan]\\IPRange", new List<string>());
 
             Insert("Connection[Other]\\UsagePercentMaxValue", 70);
             Insert("Connection[Other]\\RunConnectionTest", false, true);
@@ -157,16 +157,16 @@ namespace JaldaRel.Settings
             Insert("Connection[Other]\\RetryInterval", 5);
             Insert("Connection[Other]\\IPRange", new List<string>());
 
-            Insert("Connection[IPRANGE]\\UsagePercentMaxValue", 70);
-            Insert("Connection[IPRANGE]\\RunConnectionTest", false, true);
-            Insert("Connection[IPRANGE]\\PingMaxValue", 300);
-            Insert("Connection[IPRANGE]\\BackupSizeThreshold", 500);
-            Insert("Connection[IPRANGE]\\EstTimeMaxValueBelowThreshold", 60);
-            Insert("Connection[IPRANGE]\\EstTimeMaxValueOverThreshold", 120);
-            Insert("Connection[IPRANGE]\\SkipBackup", SkipBackup.Manual, SkipBackup.Never);
-            Insert("Connection[IPRANGE]\\RetryTimes", 3);
-            Insert("Connection[IPRANGE]\\RetryInterval", 5);
-            Insert("Connection[IPRANGE]\\IPRange", new List<string>());
+            Insert("Connection[IPRange]\\UsagePercentMaxValue", 70);
+            Insert("Connection[IPRange]\\RunConnectionTest", false, true);
+            Insert("Connection[IPRange]\\PingMaxValue", 300);
+            Insert("Connection[IPRange]\\BackupSizeThreshold", 500);
+            Insert("Connection[IPRange]\\EstTimeMaxValueBelowThreshold", 60);
+            Insert("Connection[IPRange]\\EstTimeMaxValueOverThreshold", 120);
+            Insert("Connection[IPRange]\\SkipBackup", SkipBackup.Manual, SkipBackup.Never);
+            Insert("Connection[IPRange]\\RetryTimes", 3);
+            Insert("Connection[IPRange]\\RetryInterval", 5);
+            Insert("Connection[IPRange]\\IPRange", new List<string>());
 
             // Null default, so the key exists but carries no value.
             Insert("WebClientSettings", null);

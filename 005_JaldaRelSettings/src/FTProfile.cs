@@ -391,7 +391,7 @@ namespace JaldaRel.Settings
         // The free edition always gets the built-in value, whatever is stored.
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("DestinationFolderRequiredSpace");
+          return (int)DefaultsManager.GetValue("DestinationFolderRequiredSpace");
         }
 
 
@@ -401,7 +401,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.DestinationFolderRequiredSpace.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("DestinationFolderRequiredSpace");
+            return (int)DefaultsManager.GetValue("DestinationFolderRequiredSpace");
           }
         }
 
@@ -413,7 +413,7 @@ namespace JaldaRel.Settings
         // A defaults-only instance ignores its own Profile override but still returns the global
         // value above. This order matters when changing it.
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("DestinationFolderRequiredSpace");
+          return (int)DefaultsManager.GetValue("DestinationFolderRequiredSpace");
 
         return this.Profile.DestinationFolderRequiredSpace.Value;
       }
@@ -436,7 +436,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.CreateDestinationPath.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("CreateDestinationPath");
+            return (bool)DefaultsManager.GetValue("CreateDestinationPath");
           }
         }
 
@@ -444,7 +444,7 @@ namespace JaldaRel.Settings
           return this.Settings.CreateDestinationPath.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("CreateDestinationPath");
+          return (bool)DefaultsManager.GetValue("CreateDestinationPath");
 
         return this.Profile.CreateDestinationPath.Value;
       }
@@ -462,14 +462,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (bool)this.DefaultsManager.GetValue("OnlineStoreValidation");
+          return (bool)DefaultsManager.GetValue("OnlineStoreValidation");
         }
 
         if (!this.Profile.OnlineStoreValidation.HasValue)
         {
           if (!this.Settings.OnlineStoreValidation.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("OnlineStoreValidation");
+            return (bool)DefaultsManager.GetValue("OnlineStoreValidation");
           }
         }
 
@@ -479,7 +479,7 @@ namespace JaldaRel.Settings
 
         if (this.Settings.OnlineStoreValidation.HasValue) return this.Settings.OnlineStoreValidation.Value;
 
-        return (bool)this.DefaultsManager.GetValue("OnlineStoreValidation");
+        return (bool)DefaultsManager.GetValue("OnlineStoreValidation");
       }
       set
       {
@@ -496,14 +496,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (bool)this.DefaultsManager.GetValue("MigrateConnectedPSTOnly");
+          return (bool)DefaultsManager.GetValue("MigrateConnectedPSTOnly");
         }
 
         if (!this.Profile.MigrateConnectedPSTOnly.HasValue)
         {
           if (!this.Settings.MigrateConnectedPSTOnly.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("MigrateConnectedPSTOnly");
+            return (bool)DefaultsManager.GetValue("MigrateConnectedPSTOnly");
           }
         }
 
@@ -511,7 +511,7 @@ namespace JaldaRel.Settings
 
         if (this.Settings.MigrateConnectedPSTOnly.HasValue) return this.Settings.MigrateConnectedPSTOnly.Value;
 
-        return (bool)this.DefaultsManager.GetValue("MigrateConnectedPSTOnly");
+        return (bool)DefaultsManager.GetValue("MigrateConnectedPSTOnly");
       }
       set
       {
@@ -530,7 +530,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.IgnoreNewFolders.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("IgnoreNewFolders");
+            return (bool)DefaultsManager.GetValue("IgnoreNewFolders");
           }
         }
 
@@ -538,7 +538,7 @@ namespace JaldaRel.Settings
 
         if (this.Settings.IgnoreNewFolders.HasValue) return this.Settings.IgnoreNewFolders.Value;
 
-        return (bool)this.DefaultsManager.GetValue("IgnoreNewFolders");
+        return (bool)DefaultsManager.GetValue("IgnoreNewFolders");
       }
       set
       {
@@ -555,7 +555,7 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (bool) this.DefaultsManager.GetValue("CloseValidatedPST");
+          return (bool) DefaultsManager.GetValue("CloseValidatedPST");
         }
 
 
@@ -563,7 +563,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.CloseValidatedPST.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("CloseValidatedPST");
+            return (bool)DefaultsManager.GetValue("CloseValidatedPST");
           }
         }
 
@@ -571,7 +571,7 @@ namespace JaldaRel.Settings
 
         if (this.Settings.CloseValidatedPST.HasValue) return this.Settings.CloseValidatedPST.Value;
 
-        return (bool)this.DefaultsManager.GetValue("CloseValidatedPST");
+        return (bool)DefaultsManager.GetValue("CloseValidatedPST");
       }
       set
       {
@@ -589,7 +589,7 @@ namespace JaldaRel.Settings
         // Null and empty strings both count as unset at every level.
         if (String.IsNullOrEmpty(this.Profile.MigrationAccount) && String.IsNullOrEmpty(this.Settings.MigrationAccount))
         {
-          return (string)this.DefaultsManager.GetValue("MigrationAccount");
+          return (string)DefaultsManager.GetValue("MigrationAccount");
         }
 
         if (!String.IsNullOrEmpty(this.Profile.MigrationAccount))
@@ -598,7 +598,7 @@ namespace JaldaRel.Settings
         if (!String.IsNullOrEmpty(this.Settings.MigrationAccount))
           return this.Settings.MigrationAccount;
 
-        return (string)this.DefaultsManager.GetValue("MigrationAccount");
+        return (string)DefaultsManager.GetValue("MigrationAccount");
       }
       set
       {
@@ -617,7 +617,7 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("RetryInterval");
+          return (int)DefaultsManager.GetValue("RetryInterval");
         }
 
 
@@ -625,7 +625,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.RetryInterval.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("RetryInterval");
+            return (int)DefaultsManager.GetValue("RetryInterval");
           }
         }
 
@@ -633,7 +633,7 @@ namespace JaldaRel.Settings
           return this.Settings.RetryInterval.Value;
 
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("RetryInterval");
+          return (int)DefaultsManager.GetValue("RetryInterval");
 
         return this.Profile.RetryInterval.Value;
       }
@@ -653,7 +653,7 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("RetryFailedBackup");
+          return (int)DefaultsManager.GetValue("RetryFailedBackup");
         }
 
 
@@ -662,7 +662,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.RetryFailedBackup.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("RetryFailedBackup");
+            return (int)DefaultsManager.GetValue("RetryFailedBackup");
           }
         }
 
@@ -670,7 +670,7 @@ namespace JaldaRel.Settings
           return this.Settings.RetryFailedBackup.Value;
 
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("RetryFailedBackup");
+          return (int)DefaultsManager.GetValue("RetryFailedBackup");
 
         return this.Profile.RetryFailedBackup.Value;
       }
@@ -690,7 +690,7 @@ namespace JaldaRel.Settings
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
           // The getter does not check DefaultValue. The Profile value, when present, always wins.
-          return (int)this.DefaultsManager.GetValue("DriveFreeSpaceLimit");
+          return (int)DefaultsManager.GetValue("DriveFreeSpaceLimit");
         }
         
 
@@ -699,7 +699,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.DriveFreeSpaceLimit.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("DriveFreeSpaceLimit");
+            return (int)DefaultsManager.GetValue("DriveFreeSpaceLimit");
           }
         }
 
@@ -709,7 +709,7 @@ namespace JaldaRel.Settings
         if (this.Settings.DriveFreeSpaceLimit != null)
           return this.Settings.DriveFreeSpaceLimit.Value;
 
-        return (int)this.DefaultsManager.GetValue("DriveFreeSpaceLimit");
+        return (int)DefaultsManager.GetValue("DriveFreeSpaceLimit");
       }
       set
       {
@@ -726,7 +726,7 @@ namespace JaldaRel.Settings
       {
         if (String.IsNullOrEmpty(this.Profile.DestinationPath) && String.IsNullOrEmpty(this.Settings.DestinationPath))
         {
-          return (string)this.DefaultsManager.GetValue("DestinationPath");
+          return (string)DefaultsManager.GetValue("DestinationPath");
         }
 
         // Paths stored in settings go through ParsePath. Built-in defaults are returned as they
@@ -735,7 +735,7 @@ namespace JaldaRel.Settings
           return FTSettings.ParsePath(this.Settings.DestinationPath);
 
         if (this.DefaultValue)
-          return (string)this.DefaultsManager.GetValue("DestinationPath");
+          return (string)DefaultsManager.GetValue("DestinationPath");
 
         return FTSettings.ParsePath(this.Profile.DestinationPath);
       }
@@ -763,7 +763,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.BackupType.HasValue)
           {
-            return (Enums.BackupType)this.DefaultsManager.GetValue("BackupType");
+            return (Enums.BackupType)DefaultsManager.GetValue("BackupType");
           }
         }
 
@@ -771,7 +771,7 @@ namespace JaldaRel.Settings
           return this.Settings.BackupType.Value;
 
         if (this.DefaultValue)
-          return (Enums.BackupType)this.DefaultsManager.GetValue("BackupType");
+          return (Enums.BackupType)DefaultsManager.GetValue("BackupType");
 
         return this.Profile.BackupType.Value;
       }
@@ -794,7 +794,7 @@ namespace JaldaRel.Settings
       {
         if (this.Profile.Scheduling == null && this.Settings.Scheduling == null)
         {
-          var tmp = (Scheduling) this.DefaultsManager.GetValue("Scheduling");
+          var tmp = (Scheduling) DefaultsManager.GetValue("Scheduling");
 
           return new Scheduling
                   {
@@ -813,7 +813,7 @@ namespace JaldaRel.Settings
           {
             // For the free edition, the stored global schedule is overwritten in place. The change
             // persists into the document on the next save.
-            this.Settings.Scheduling.AttemptBackupWhenMissed = ((Scheduling)this.DefaultsManager.GetValue("Scheduling")).AttemptBackupWhenMissed;
+            this.Settings.Scheduling.AttemptBackupWhenMissed = ((Scheduling)DefaultsManager.GetValue("Scheduling")).AttemptBackupWhenMissed;
           }
 
           // The global schedule is returned by reference, so changes made by the caller go
@@ -822,7 +822,7 @@ namespace JaldaRel.Settings
          }
 
         if (this.DefaultValue)
-          return (Scheduling)this.DefaultsManager.GetValue("Scheduling");
+          return (Scheduling)DefaultsManager.GetValue("Scheduling");
 
         // A stored schedule with no times gets the default times filled in on read. This changes
         // the Profile, and the change is saved on the next save.
@@ -833,7 +833,7 @@ namespace JaldaRel.Settings
 
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          this.Profile.Scheduling.AttemptBackupWhenMissed = ((Scheduling)this.DefaultsManager.GetValue("Scheduling")).AttemptBackupWhenMissed;
+          this.Profile.Scheduling.AttemptBackupWhenMissed = ((Scheduling)DefaultsManager.GetValue("Scheduling")).AttemptBackupWhenMissed;
         }
 
         return this.Profile.Scheduling;
@@ -857,7 +857,7 @@ namespace JaldaRel.Settings
         // returns a fresh copy of the default.
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          var tmp = (Scheduling)this.DefaultsManager.GetValue("HistoryScheduling");
+          var tmp = (Scheduling)DefaultsManager.GetValue("HistoryScheduling");
           return new Scheduling
           {
             Days = tmp.Days,
@@ -871,7 +871,7 @@ namespace JaldaRel.Settings
 
         if (this.Profile.HistoryScheduling == null && this.Settings.HistoryScheduling == null)
         {
-          var tmp = (Scheduling)this.DefaultsManager.GetValue("HistoryScheduling");
+          var tmp = (Scheduling)DefaultsManager.GetValue("HistoryScheduling");
 
           return new Scheduling
           {
@@ -888,7 +888,7 @@ namespace JaldaRel.Settings
           return this.Settings.HistoryScheduling;
 
         if (this.DefaultValue)
-          return (Scheduling)this.DefaultsManager.GetValue("HistoryScheduling");
+          return (Scheduling)DefaultsManager.GetValue("HistoryScheduling");
 
         if (this.Profile.HistoryScheduling.Times == null || this.Profile.HistoryScheduling.Times.Count == 0)
         {
@@ -1059,10 +1059,10 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (SourcePathIgnoreFolder)this.DefaultsManager.GetValue("SourcePathIgnoreFolder");
+          return (SourcePathIgnoreFolder)DefaultsManager.GetValue("SourcePathIgnoreFolder");
         }
 
-        return this.Settings.SourcePathIgnoreFolder == null ? (SourcePathIgnoreFolder)this.DefaultsManager.GetValue("SourcePathIgnoreFolder") : this.Settings.SourcePathIgnoreFolder;
+        return this.Settings.SourcePathIgnoreFolder == null ? (SourcePathIgnoreFolder)DefaultsManager.GetValue("SourcePathIgnoreFolder") : this.Settings.SourcePathIgnoreFolder;
       }
       set
       {
@@ -1081,17 +1081,17 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.OverrideCorruptPST.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("OverrideCorruptPST");
+            return (bool)DefaultsManager.GetValue("OverrideCorruptPST");
           }
         }
 
         // The global Settings value is never used here. Without a Profile override, the built-in
         // value always applies.
         if (!this.Profile.OverrideCorruptPST.HasValue)
-          return (bool)this.DefaultsManager.GetValue("OverrideCorruptPST");
+          return (bool)DefaultsManager.GetValue("OverrideCorruptPST");
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("OverrideCorruptPST");
+          return (bool)DefaultsManager.GetValue("OverrideCorruptPST");
 
         return this.Profile.OverrideCorruptPST.Value;
       }
@@ -1110,14 +1110,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (bool)this.DefaultsManager.GetValue("SkipNonLocalPSTs");
+          return (bool)DefaultsManager.GetValue("SkipNonLocalPSTs");
         }
 
         if (!this.Profile.SkipNonLocalPSTs.HasValue)
         {
           if (!this.Settings.SkipNonLocalPSTs.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("SkipNonLocalPSTs");
+            return (bool)DefaultsManager.GetValue("SkipNonLocalPSTs");
           }
         }
 
@@ -1125,7 +1125,7 @@ namespace JaldaRel.Settings
           return this.Settings.SkipNonLocalPSTs.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("SkipNonLocalPSTs");
+          return (bool)DefaultsManager.GetValue("SkipNonLocalPSTs");
 
         return this.Profile.SkipNonLocalPSTs.Value;
       }
@@ -1147,14 +1147,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (List<string>)this.DefaultsManager.GetValue("FileNameFilters");
+          return (List<string>)DefaultsManager.GetValue("FileNameFilters");
         }
 
         if (this.Profile.FileNameFilters == null || this.Profile.FileNameFilters.Count == 0)
         {
           if (this.Settings.FileNameFilters == null || this.Settings.FileNameFilters.Count == 0)
           {
-            return (List<string>)this.DefaultsManager.GetValue("FileNameFilters");
+            return (List<string>)DefaultsManager.GetValue("FileNameFilters");
           }
         }
 
@@ -1162,7 +1162,7 @@ namespace JaldaRel.Settings
           return this.Settings.FileNameFilters;
 
         if (this.DefaultValue)
-          return (List<string>)this.DefaultsManager.GetValue("FileNameFilters");
+          return (List<string>)DefaultsManager.GetValue("FileNameFilters");
 
         return this.Profile.FileNameFilters;
       }
@@ -1193,7 +1193,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.UseShadowCopy.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("UseShadowCopy");
+            return (bool)DefaultsManager.GetValue("UseShadowCopy");
           }
         }
 
@@ -1201,7 +1201,7 @@ namespace JaldaRel.Settings
           return this.Settings.UseShadowCopy.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("UseShadowCopy");
+          return (bool)DefaultsManager.GetValue("UseShadowCopy");
 
         return this.Profile.UseShadowCopy.Value;
       }
@@ -1222,7 +1222,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.MergeDestinationFiles.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("MergeDestinationFiles");
+            return (bool)DefaultsManager.GetValue("MergeDestinationFiles");
           }
         }
 
@@ -1230,7 +1230,7 @@ namespace JaldaRel.Settings
           return this.Settings.MergeDestinationFiles.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("MergeDestinationFiles");
+          return (bool)DefaultsManager.GetValue("MergeDestinationFiles");
 
         return this.Profile.MergeDestinationFiles.Value;
       }
@@ -1249,14 +1249,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (bool)this.DefaultsManager.GetValue("HideDestinationPath");
+          return (bool)DefaultsManager.GetValue("HideDestinationPath");
         }
 
         if (!this.Profile.HideDestinationPath.HasValue)
         {
           if (!this.Settings.HideDestinationPath.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("HideDestinationPath");
+            return (bool)DefaultsManager.GetValue("HideDestinationPath");
           }
         }
 
@@ -1264,7 +1264,7 @@ namespace JaldaRel.Settings
           return this.Settings.HideDestinationPath.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("HideDestinationPath");
+          return (bool)DefaultsManager.GetValue("HideDestinationPath");
 
         return this.Profile.HideDestinationPath.Value;
       }
@@ -1283,14 +1283,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (bool)this.DefaultsManager.GetValue("EnableHistoryBackup");
+          return (bool)DefaultsManager.GetValue("EnableHistoryBackup");
         }
 
         if (!this.Profile.EnableHistoryBackup.HasValue)
         {
           if (!this.Settings.EnableHistoryBackup.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("EnableHistoryBackup");
+            return (bool)DefaultsManager.GetValue("EnableHistoryBackup");
           }
         }
 
@@ -1298,7 +1298,7 @@ namespace JaldaRel.Settings
           return this.Settings.EnableHistoryBackup.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("EnableHistoryBackup");
+          return (bool)DefaultsManager.GetValue("EnableHistoryBackup");
 
         return this.Profile.EnableHistoryBackup.Value;
       }
@@ -1317,19 +1317,19 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (List<string>)this.DefaultsManager.GetValue("SkipFolders");
+          return (List<string>)DefaultsManager.GetValue("SkipFolders");
         }
 
         // Checks the SkipFolders container, not its Folders list. A container with a null list can
         // therefore return null to callers such as AllFiltersOff.
         if (this.Profile.SkipFolders == null && this.Settings.SkipFolders == null)
-          return (List<string>)this.DefaultsManager.GetValue("SkipFolders");
+          return (List<string>)DefaultsManager.GetValue("SkipFolders");
 
         if (this.Profile.SkipFolders == null)
           return this.Settings.SkipFolders.Folders;
 
         if (this.DefaultValue)
-          return (List<string>)this.DefaultsManager.GetValue("SkipFolders");
+          return (List<string>)DefaultsManager.GetValue("SkipFolders");
 
         return this.Profile.SkipFolders.Folders;
       }
@@ -1362,14 +1362,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (bool)this.DefaultsManager.GetValue("SyncPrivateItems");
+          return (bool)DefaultsManager.GetValue("SyncPrivateItems");
         }
 
         if (!this.Profile.SyncPrivateItems.HasValue)
         {
           if (!this.Settings.SyncPrivateItems.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("SyncPrivateItems");
+            return (bool)DefaultsManager.GetValue("SyncPrivateItems");
           }
         }
 
@@ -1377,7 +1377,7 @@ namespace JaldaRel.Settings
           return this.Settings.SyncPrivateItems.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("SyncPrivateItems");
+          return (bool)DefaultsManager.GetValue("SyncPrivateItems");
 
         return this.Profile.SyncPrivateItems.Value;
       }
@@ -1396,14 +1396,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (bool)this.DefaultsManager.GetValue("SyncCustomForms");
+          return (bool)DefaultsManager.GetValue("SyncCustomForms");
         }
 
         if (!this.Profile.SyncCustomForms.HasValue)
         {
           if (!this.Settings.SyncCustomForms.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("SyncCustomForms");
+            return (bool)DefaultsManager.GetValue("SyncCustomForms");
           }
         }
 
@@ -1411,7 +1411,7 @@ namespace JaldaRel.Settings
           return this.Settings.SyncCustomForms.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("SyncCustomForms");
+          return (bool)DefaultsManager.GetValue("SyncCustomForms");
 
         return this.Profile.SyncCustomForms.Value;
       }
@@ -1430,14 +1430,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (bool)this.DefaultsManager.GetValue("CreatePST");
+          return (bool)DefaultsManager.GetValue("CreatePST");
         }
 
         if (!this.Profile.CreatePST.HasValue)
         {
           if (!this.Settings.CreatePST.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("CreatePST");
+            return (bool)DefaultsManager.GetValue("CreatePST");
           }
         }
 
@@ -1445,7 +1445,7 @@ namespace JaldaRel.Settings
           return this.Settings.CreatePST.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("CreatePST");
+          return (bool)DefaultsManager.GetValue("CreatePST");
 
         return this.Profile.CreatePST.Value;
       }
@@ -1464,14 +1464,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (bool)this.DefaultsManager.GetValue("CreateNewPSTOnFileCopy");
+          return (bool)DefaultsManager.GetValue("CreateNewPSTOnFileCopy");
         }
 
         if (!this.Profile.CreateNewPSTOnFileCopy.HasValue)
         {
           if (!this.Settings.CreateNewPSTOnFileCopy.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("CreateNewPSTOnFileCopy");
+            return (bool)DefaultsManager.GetValue("CreateNewPSTOnFileCopy");
           }
         }
 
@@ -1479,7 +1479,7 @@ namespace JaldaRel.Settings
           return this.Settings.CreateNewPSTOnFileCopy.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("CreateNewPSTOnFileCopy");
+          return (bool)DefaultsManager.GetValue("CreateNewPSTOnFileCopy");
 
         return this.Profile.CreateNewPSTOnFileCopy.Value;
       }
@@ -1498,14 +1498,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("DestinationFolderCheckInterval");
+          return (int)DefaultsManager.GetValue("DestinationFolderCheckInterval");
         }
 
         if (!this.Profile.DestinationFolderCheckInterval.HasValue)
         {
           if (!this.Settings.DestinationFolderCheckInterval.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("DestinationFolderCheckInterval");
+            return (int)DefaultsManager.GetValue("DestinationFolderCheckInterval");
           }
         }
 
@@ -1513,7 +1513,7 @@ namespace JaldaRel.Settings
           return this.Settings.DestinationFolderCheckInterval.Value;
 
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("DestinationFolderCheckInterval");
+          return (int)DefaultsManager.GetValue("DestinationFolderCheckInterval");
 
         return this.Profile.DestinationFolderCheckInterval.Value;
       }
@@ -1532,14 +1532,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("DestinationFolderCheck");
+          return (int)DefaultsManager.GetValue("DestinationFolderCheck");
         }
 
         if (!this.Profile.DestinationFolderCheck.HasValue)
         {
           if (!this.Settings.DestinationFolderCheck.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("DestinationFolderCheck");
+            return (int)DefaultsManager.GetValue("DestinationFolderCheck");
           }
         }
 
@@ -1547,7 +1547,7 @@ namespace JaldaRel.Settings
           return this.Settings.DestinationFolderCheck.Value;
 
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("DestinationFolderCheck");
+          return (int)DefaultsManager.GetValue("DestinationFolderCheck");
 
         return this.Profile.DestinationFolderCheck.Value;
       }
@@ -1566,14 +1566,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("SyncInLastMonths");
+          return (int)DefaultsManager.GetValue("SyncInLastMonths");
         }
 
         if (!this.Profile.SyncInLastMonths.HasValue)
         {
           if (!this.Settings.SyncInLastMonths.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("SyncInLastMonths");
+            return (int)DefaultsManager.GetValue("SyncInLastMonths");
           }
         }
 
@@ -1581,7 +1581,7 @@ namespace JaldaRel.Settings
           return this.Settings.SyncInLastMonths.Value;
 
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("SyncInLastMonths");
+          return (int)DefaultsManager.GetValue("SyncInLastMonths");
 
         return this.Profile.SyncInLastMonths.Value;
       }
@@ -1600,14 +1600,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("SyncInLastMonthsCalendar");
+          return (int)DefaultsManager.GetValue("SyncInLastMonthsCalendar");
         }
 
         if (!this.Profile.SyncInLastMonthsCalendar.HasValue)
         {
           if (!this.Settings.SyncInLastMonthsCalendar.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("SyncInLastMonthsCalendar");
+            return (int)DefaultsManager.GetValue("SyncInLastMonthsCalendar");
           }
         }
 
@@ -1615,7 +1615,7 @@ namespace JaldaRel.Settings
           return this.Settings.SyncInLastMonthsCalendar.Value;
 
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("SyncInLastMonthsCalendar");
+          return (int)DefaultsManager.GetValue("SyncInLastMonthsCalendar");
 
         return this.Profile.SyncInLastMonthsCalendar.Value;
       }
@@ -1634,14 +1634,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("SyncInLastMonthsJournal");
+          return (int)DefaultsManager.GetValue("SyncInLastMonthsJournal");
         }
 
         if (!this.Profile.SyncInLastMonthsJournal.HasValue)
         {
           if (!this.Settings.SyncInLastMonthsJournal.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("SyncInLastMonthsJournal");
+            return (int)DefaultsManager.GetValue("SyncInLastMonthsJournal");
           }
         }
 
@@ -1649,7 +1649,7 @@ namespace JaldaRel.Settings
           return this.Settings.SyncInLastMonthsJournal.Value;
 
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("SyncInLastMonthsJournal");
+          return (int)DefaultsManager.GetValue("SyncInLastMonthsJournal");
 
         return this.Profile.SyncInLastMonthsJournal.Value;
       }
@@ -1668,14 +1668,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("SyncInLastMonthsMails");
+          return (int)DefaultsManager.GetValue("SyncInLastMonthsMails");
         }
 
         if (!this.Profile.SyncInLastMonthsMails.HasValue)
         {
           if (!this.Settings.SyncInLastMonthsMails.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("SyncInLastMonthsMails");
+            return (int)DefaultsManager.GetValue("SyncInLastMonthsMails");
           }
         }
 
@@ -1683,7 +1683,7 @@ namespace JaldaRel.Settings
           return this.Settings.SyncInLastMonthsMails.Value;
 
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("SyncInLastMonthsMails");
+          return (int)DefaultsManager.GetValue("SyncInLastMonthsMails");
 
         return this.Profile.SyncInLastMonthsMails.Value;
       }
@@ -1702,14 +1702,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("SyncInLastMonthsTasks");
+          return (int)DefaultsManager.GetValue("SyncInLastMonthsTasks");
         }
 
         if (!this.Profile.SyncInLastMonthsTasks.HasValue)
         {
           if (!this.Settings.SyncInLastMonthsTasks.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("SyncInLastMonthsTasks");
+            return (int)DefaultsManager.GetValue("SyncInLastMonthsTasks");
           }
         }
 
@@ -1717,7 +1717,7 @@ namespace JaldaRel.Settings
           return this.Settings.SyncInLastMonthsTasks.Value;
 
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("SyncInLastMonthsTasks");
+          return (int)DefaultsManager.GetValue("SyncInLastMonthsTasks");
 
         return this.Profile.SyncInLastMonthsTasks.Value;
       }
@@ -1736,19 +1736,19 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (string)this.DefaultsManager.GetValue("SourcePath");
+          return (string)DefaultsManager.GetValue("SourcePath");
         }
 
         if (String.IsNullOrEmpty(this.Profile.SourcePath) && String.IsNullOrEmpty(this.Settings.SourcePath))
         {
-          return (string)this.DefaultsManager.GetValue("SourcePath");
+          return (string)DefaultsManager.GetValue("SourcePath");
         }
 
         if (String.IsNullOrEmpty(this.Profile.SourcePath))
           return FTSettings.ParsePath(this.Settings.SourcePath);
 
         if (this.DefaultValue)
-          return (string)this.DefaultsManager.GetValue("SourcePath");
+          return (string)DefaultsManager.GetValue("SourcePath");
 
         return FTSettings.ParsePath(this.Profile.SourcePath);
       }
@@ -1767,14 +1767,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (Enums.PasswordMode)this.DefaultsManager.GetValue("PasswordMode");
+          return (Enums.PasswordMode)DefaultsManager.GetValue("PasswordMode");
         }
 
         if (!this.Profile.PasswordMode.HasValue)
         {
           if (!this.Settings.PasswordMode.HasValue)
           {
-            return (Enums.PasswordMode)this.DefaultsManager.GetValue("PasswordMode");
+            return (Enums.PasswordMode)DefaultsManager.GetValue("PasswordMode");
           }
         }
 
@@ -1782,7 +1782,7 @@ namespace JaldaRel.Settings
           return this.Settings.PasswordMode.Value;
 
         if (this.DefaultValue)
-          return (Enums.PasswordMode)this.DefaultsManager.GetValue("PasswordMode");
+          return (Enums.PasswordMode)DefaultsManager.GetValue("PasswordMode");
 
         return this.Profile.PasswordMode.Value;
       }
@@ -1803,7 +1803,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.DeleteDeletedItems.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("DeleteDeletedItems");
+            return (bool)DefaultsManager.GetValue("DeleteDeletedItems");
           }
         }
 
@@ -1811,7 +1811,7 @@ namespace JaldaRel.Settings
           return this.Settings.DeleteDeletedItems.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("DeleteDeletedItems");
+          return (bool)DefaultsManager.GetValue("DeleteDeletedItems");
 
         return this.Profile.DeleteDeletedItems.Value;
       }
@@ -1832,7 +1832,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.DeleteDeletedFolders.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("DeleteDeletedFolders");
+            return (bool)DefaultsManager.GetValue("DeleteDeletedFolders");
           }
         }
 
@@ -1840,7 +1840,7 @@ namespace JaldaRel.Settings
           return this.Settings.DeleteDeletedFolders.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("DeleteDeletedFolders");
+          return (bool)DefaultsManager.GetValue("DeleteDeletedFolders");
 
         return this.Profile.DeleteDeletedFolders.Value;
       }
@@ -1861,7 +1861,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Settings.DeleteDeletedPSTFiles.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("DeleteDeletedPSTFiles");
+            return (bool)DefaultsManager.GetValue("DeleteDeletedPSTFiles");
           }
         }
 
@@ -1869,7 +1869,7 @@ namespace JaldaRel.Settings
           return this.Settings.DeleteDeletedPSTFiles.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("DeleteDeletedPSTFiles");
+          return (bool)DefaultsManager.GetValue("DeleteDeletedPSTFiles");
 
         return this.Profile.DeleteDeletedPSTFiles.Value;
       }
@@ -1888,19 +1888,19 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (string)this.DefaultsManager.GetValue("AdminEmail");
+          return (string)DefaultsManager.GetValue("AdminEmail");
         }
 
         if (String.IsNullOrEmpty(this.Profile.AdminEmail) && String.IsNullOrEmpty(this.Settings.AdminEmail))
         {
-          return (string)this.DefaultsManager.GetValue("AdminEmail");
+          return (string)DefaultsManager.GetValue("AdminEmail");
         }
 
         if (String.IsNullOrEmpty(this.Profile.AdminEmail))
           return this.Settings.AdminEmail;
 
         if (this.DefaultValue)
-          return (string)this.DefaultsManager.GetValue("AdminEmail");
+          return (string)DefaultsManager.GetValue("AdminEmail");
 
         return this.Profile.AdminEmail;
       }
@@ -1919,14 +1919,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("FailuresLimit");
+          return (int)DefaultsManager.GetValue("FailuresLimit");
         }
 
         if (!this.Profile.FailuresLimit.HasValue)
         {
           if (!this.Settings.FailuresLimit.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("FailuresLimit");
+            return (int)DefaultsManager.GetValue("FailuresLimit");
           }
         }
 
@@ -1934,7 +1934,7 @@ namespace JaldaRel.Settings
           return this.Settings.FailuresLimit.Value;
 
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("FailuresLimit");
+          return (int)DefaultsManager.GetValue("FailuresLimit");
 
         return this.Profile.FailuresLimit.Value;
       }
@@ -1953,19 +1953,19 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (string)this.DefaultsManager.GetValue("ServerLogPath");
+          return (string)DefaultsManager.GetValue("ServerLogPath");
         }
 
         if (String.IsNullOrEmpty(this.Profile.ServerLogPath) && String.IsNullOrEmpty(this.Settings.ServerLogPath))
         {
-          return (string)this.DefaultsManager.GetValue("ServerLogPath");
+          return (string)DefaultsManager.GetValue("ServerLogPath");
         }
 
         if (String.IsNullOrEmpty(this.Profile.ServerLogPath))
           return FTSettings.ParsePath(this.Settings.ServerLogPath);
 
         if (this.DefaultValue)
-          return (string)this.DefaultsManager.GetValue("ServerLogPath");
+          return (string)DefaultsManager.GetValue("ServerLogPath");
 
         return FTSettings.ParsePath(this.Profile.ServerLogPath);
       }
@@ -1985,14 +1985,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("TruncateLogsWhenExceed");
+          return (int)DefaultsManager.GetValue("TruncateLogsWhenExceed");
         }
 
         if (!this.Profile.TruncateLogsWhenExceed.HasValue)
         {
           if (!this.Settings.TruncateLogsWhenExceed.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("TruncateLogsWhenExceed");
+            return (int)DefaultsManager.GetValue("TruncateLogsWhenExceed");
           }
         }
 
@@ -2000,7 +2000,7 @@ namespace JaldaRel.Settings
           return this.Settings.TruncateLogsWhenExceed.Value;
 
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("TruncateLogsWhenExceed");
+          return (int)DefaultsManager.GetValue("TruncateLogsWhenExceed");
 
         return this.Profile.TruncateLogsWhenExceed.Value;
       }
@@ -2019,14 +2019,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (int)this.DefaultsManager.GetValue("TruncateLogsTo");
+          return (int)DefaultsManager.GetValue("TruncateLogsTo");
         }
 
         if (!this.Profile.TruncateLogsTo.HasValue)
         {
           if (!this.Settings.TruncateLogsTo.HasValue)
           {
-            return (int)this.DefaultsManager.GetValue("TruncateLogsTo");
+            return (int)DefaultsManager.GetValue("TruncateLogsTo");
           }
         }
 
@@ -2034,7 +2034,7 @@ namespace JaldaRel.Settings
           return this.Settings.TruncateLogsTo.Value;
 
         if (this.DefaultValue)
-          return (int)this.DefaultsManager.GetValue("TruncateLogsTo");
+          return (int)DefaultsManager.GetValue("TruncateLogsTo");
 
         return this.Profile.TruncateLogsTo.Value;
       }
@@ -2149,13 +2149,13 @@ namespace JaldaRel.Settings
         // The free edition gets a copy, so callers cannot change the shared default object.
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          var tmp = (EnabledValue)this.DefaultsManager.GetValue("LimitBackupSpace");
+          var tmp = (EnabledValue)DefaultsManager.GetValue("LimitBackupSpace");
           return new EnabledValue { Enabled = tmp.Enabled, Value = tmp.Value };
         }
 
         if (this.Profile.LimitBackupSpace == null && this.Settings.LimitBackupSpace == null)
         {
-          var tmp = (EnabledValue)this.DefaultsManager.GetValue("LimitBackupSpace");
+          var tmp = (EnabledValue)DefaultsManager.GetValue("LimitBackupSpace");
           return new EnabledValue { Enabled = tmp.Enabled, Value = tmp.Value };
         }
 
@@ -2165,7 +2165,7 @@ namespace JaldaRel.Settings
         // Unlike the free-edition and unset paths above, this returns the shared default object
         // itself, not a copy.
         if (this.DefaultValue)
-          return (EnabledValue)this.DefaultsManager.GetValue("LimitBackupSpace");
+          return (EnabledValue)DefaultsManager.GetValue("LimitBackupSpace");
 
         return this.Profile.LimitBackupSpace;
       }
@@ -2186,13 +2186,13 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          var tmp = (EnabledValue)this.DefaultsManager.GetValue("LimitBackupCount");
+          var tmp = (EnabledValue)DefaultsManager.GetValue("LimitBackupCount");
           return new EnabledValue { Enabled = tmp.Enabled, Value = tmp.Value };
         }
 
         if (this.Profile.LimitBackupCount == null && this.Settings.LimitBackupCount == null)
         {
-          var tmp = (EnabledValue)this.DefaultsManager.GetValue("LimitBackupCount");
+          var tmp = (EnabledValue)DefaultsManager.GetValue("LimitBackupCount");
           return new EnabledValue { Enabled = tmp.Enabled, Value = tmp.Value };
         }
 
@@ -2200,7 +2200,7 @@ namespace JaldaRel.Settings
           return this.Settings.LimitBackupCount;
 
         if (this.DefaultValue)
-          return (EnabledValue)this.DefaultsManager.GetValue("LimitBackupCount");
+          return (EnabledValue)DefaultsManager.GetValue("LimitBackupCount");
 
         return this.Profile.LimitBackupCount;
       }
@@ -2223,7 +2223,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Profile.UseMigrationMode.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("UseMigrationMode");
+            return (bool)DefaultsManager.GetValue("UseMigrationMode");
           }
         }
 
@@ -2231,7 +2231,7 @@ namespace JaldaRel.Settings
           return this.Settings.UseMigrationMode.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("UseMigrationMode");
+          return (bool)DefaultsManager.GetValue("UseMigrationMode");
 
         return this.Profile.UseMigrationMode.Value;
       }
@@ -2249,14 +2249,14 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (bool)this.DefaultsManager.GetValue("CreateFolderForEveryFile");
+          return (bool)DefaultsManager.GetValue("CreateFolderForEveryFile");
         }
 
         if (!this.Settings.CreateFolderForEveryFile.HasValue)
         {
           if (!this.Profile.CreateFolderForEveryFile.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("CreateFolderForEveryFile");
+            return (bool)DefaultsManager.GetValue("CreateFolderForEveryFile");
           }
         }
 
@@ -2264,7 +2264,7 @@ namespace JaldaRel.Settings
           return this.Settings.CreateFolderForEveryFile.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("CreateFolderForEveryFile");
+          return (bool)DefaultsManager.GetValue("CreateFolderForEveryFile");
 
         return this.Profile.CreateFolderForEveryFile.Value;
       }
@@ -2283,14 +2283,14 @@ namespace JaldaRel.Settings
       {
         if (String.IsNullOrEmpty(this.Settings.MigrationProfile) && String.IsNullOrEmpty(this.Profile.MigrationProfile))
         {
-          return (string)this.DefaultsManager.GetValue("MigrationProfile");
+          return (string)DefaultsManager.GetValue("MigrationProfile");
         }
 
         if (String.IsNullOrEmpty(this.Profile.MigrationProfile))
           return this.Settings.MigrationProfile;
 
         if (this.DefaultValue)
-          return (string)this.DefaultsManager.GetValue("MigrationProfile");
+          return (string)DefaultsManager.GetValue("MigrationProfile");
 
         return this.Profile.MigrationProfile;
       }
@@ -2309,14 +2309,14 @@ namespace JaldaRel.Settings
       {
         if (String.IsNullOrEmpty(this.Settings.DestinationFile) && String.IsNullOrEmpty(this.Profile.DestinationFile))
         {
-          return (string)this.DefaultsManager.GetValue("DestinationFile");
+          return (string)DefaultsManager.GetValue("DestinationFile");
         }
 
         if (String.IsNullOrEmpty(this.Profile.DestinationFile))
           return this.Settings.DestinationFile;
 
         if (this.DefaultValue)
-          return (string)this.DefaultsManager.GetValue("DestinationFile");
+          return (string)DefaultsManager.GetValue("DestinationFile");
 
         return this.Profile.DestinationFile;
       }
@@ -2336,7 +2336,7 @@ namespace JaldaRel.Settings
         {
           if (!this.Profile.ScanAllDrives.HasValue)
           {
-            return (bool)this.DefaultsManager.GetValue("ScanAllDrives");
+            return (bool)DefaultsManager.GetValue("ScanAllDrives");
           }
         }
 
@@ -2344,7 +2344,7 @@ namespace JaldaRel.Settings
           return this.Settings.ScanAllDrives.Value;
 
         if (this.DefaultValue)
-          return (bool)this.DefaultsManager.GetValue("ScanAllDrives");
+          return (bool)DefaultsManager.GetValue("ScanAllDrives");
 
         return this.Profile.ScanAllDrives.Value;
       }
@@ -2362,14 +2362,14 @@ namespace JaldaRel.Settings
       {
         if (String.IsNullOrEmpty(this.Settings.MigrateToFolder) && String.IsNullOrEmpty(this.Profile.MigrateToFolder))
         {
-          return (string)this.DefaultsManager.GetValue("MigrateToFolder");
+          return (string)DefaultsManager.GetValue("MigrateToFolder");
         }
 
         if (String.IsNullOrEmpty(this.Profile.MigrateToFolder))
           return this.Settings.MigrateToFolder;
 
         if (this.DefaultValue)
-          return (string)this.DefaultsManager.GetValue("MigrateToFolder");
+          return (string)DefaultsManager.GetValue("MigrateToFolder");
 
         return this.Profile.MigrateToFolder;
       }
@@ -2389,11 +2389,11 @@ namespace JaldaRel.Settings
         // value.
         if (String.IsNullOrEmpty(this.Settings.EncryptedBackupPassword) || ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (string)this.DefaultsManager.GetValue("EncryptedBackupPassword");
+          return (string)DefaultsManager.GetValue("EncryptedBackupPassword");
         }
 
         if (this.DefaultValue)
-          return (string)this.DefaultsManager.GetValue("EncryptedBackupPassword");
+          return (string)DefaultsManager.GetValue("EncryptedBackupPassword");
 
         return this.Settings.EncryptedBackupPassword;
       }
@@ -2414,19 +2414,19 @@ namespace JaldaRel.Settings
       {
         if (ProductLicensing.ActivationStatus() == Activationstatus.Free)
         {
-          return (string)this.DefaultsManager.GetValue("BackupFileExtension");
+          return (string)DefaultsManager.GetValue("BackupFileExtension");
         }
 
         if (String.IsNullOrEmpty(this.Profile.BackupFileExtension) && String.IsNullOrEmpty(this.Settings.BackupFileExtension))
         {
-          return (string)this.DefaultsManager.GetValue("BackupFileExtension");
+          return (string)DefaultsManager.GetValue("BackupFileExtension");
         }
 
         if (String.IsNullOrEmpty(this.Profile.BackupFileExtension))
           return this.Settings.BackupFileExtension;
 
         if (this.DefaultValue)
-          return (string)this.DefaultsManager.GetValue("BackupFileExtension");
+          return (string)DefaultsManager.GetValue("BackupFileExtension");
 
         return this.Profile.BackupFileExtension;
       }

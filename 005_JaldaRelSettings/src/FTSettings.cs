@@ -1134,7 +1134,7 @@ namespace JaldaRel.Settings
                 }
                 catch (Exception ex)
                 {
-                    FTLog.Error(string.Format(Texts.Errors.TimeParseError, Settings.SyncStartTime, ex), ex);
+                    FTLog.Error(string.Format(JaldaRel.Helpers.Texts.Errors.TimeParseError, Settings.SyncStartTime, ex), ex);
                     return (DateTime?)DefaultsManager.GetValue("SyncStartTime");
                 }
             }
@@ -2158,7 +2158,7 @@ namespace JaldaRel.Settings
         {
             get
             {
-                return new FTConnection(Settings, Settings.Connections, isDefault, ConnectionType.IpRange);
+                return new FTConnection(Settings, Settings.Connections, isDefault, ConnectionType.IPRange);
             }
             set
             {
@@ -2171,7 +2171,7 @@ namespace JaldaRel.Settings
                     Settings.Connections = new List<Connection>();
                 }
 
-                var old = Settings.Connections.FirstOrDefault(c => c.Type == ConnectionType.IpRange);
+                var old = Settings.Connections.FirstOrDefault(c => c.Type == ConnectionType.IPRange);
                 if (old != null)
                 {
                     Settings.Connections.Remove(old);
@@ -2777,7 +2777,7 @@ namespace JaldaRel.Settings
             }
             catch (Exception ex)
             {
-                FTLog.Error(string.Format(Texts.Errors.SettingsReadError, ex.Message), ex);
+                FTLog.Error(string.Format(JaldaRel.Helpers.Texts.Errors.SettingsReadError, ex.Message), ex);
             }
 
             return null;

@@ -1,3 +1,4 @@
+using JaldaRel.Helpers;
 using Redemption;
 using System;
 using System.Collections.Generic;
@@ -125,7 +126,7 @@ namespace JaldaRel.SyncObserver
                         syncItems.Remove(currentItemId);
                     }
 
-                    Marshal.ReleaseComObject(currentFolder);
+                    FTComObjects.ReleaseComObject(currentFolder);
                 }
             }
             catch (Exception ex)
@@ -163,7 +164,7 @@ namespace JaldaRel.SyncObserver
                     // Skips items whose folder was already set while scanning a sibling's folder.
                     if (string.IsNullOrEmpty(syncItems[entryId]))
                     {
-                        RDOFolder itemFolder = storeForSync.GetMessageFromID(entryId).Parent;
+                        RDOFolder itemFolder = (RDOFolder)storeForSync.GetMessageFromID(entryId).Parent;
                         var folderItemIds = GetAllEntryIds(itemFolder);
 
                         foreach (var folderItemId in folderItemIds)
@@ -174,7 +175,7 @@ namespace JaldaRel.SyncObserver
                             }
                         }
 
-                        Marshal.ReleaseComObject(itemFolder);
+                        FTComObjects.ReleaseComObject(itemFolder);
                     }
                 }
             }
@@ -200,7 +201,7 @@ namespace JaldaRel.SyncObserver
                 itemIds.AddRange(rows.Select(x => mapiUtils.HrArrayToString((x as Array).GetValue(0))));
             }
 
-            Marshal.ReleaseComObject(table);
+            FTComObjects.ReleaseComObject(table);
             return itemIds;
         }
     }

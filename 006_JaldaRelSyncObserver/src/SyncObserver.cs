@@ -1,3 +1,4 @@
+using JaldaRel.Helpers;
 using Redemption;
 using System;
 using System.Collections.Generic;
@@ -43,7 +44,7 @@ namespace JaldaRel.SyncObserver
         {
             if (storeForSync != null)
             {
-                Marshal.ReleaseComObject(storeForSync);
+                FTComObjects.ReleaseComObject(storeForSync);
             }
         }
 
@@ -149,12 +150,12 @@ namespace JaldaRel.SyncObserver
 
                 if (onlineItem != null)
                 {
-                    Marshal.ReleaseComObject(onlineItem);
+                    FTComObjects.ReleaseComObject(onlineItem);
                 }
 
                 if (offlineItem != null)
                 {
-                    Marshal.ReleaseComObject(offlineItem);
+                    FTComObjects.ReleaseComObject(offlineItem);
                 }
             }
 

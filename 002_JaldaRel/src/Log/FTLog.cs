@@ -323,6 +323,14 @@ namespace JaldaRel.Log
         }
 
         /// <summary> 
+        /// Logea mensajes de debug, o de error cuando logAsError es verdadero.
+        /// </summary> 
+        public static void Debug(string message, bool logAsError)
+        {
+            Log(message, logAsError ? LogType.Error : LogType.Debug);
+        }
+
+        /// <summary> 
         /// Logea cosas de debug, se usa con delegados
         /// evita ocupar espacio y procesar la string que debe imprimirse, al momento de imprimirse
         /// nos permite que la misma string sera utilizada para diferentes logs (de informacion o de debug)

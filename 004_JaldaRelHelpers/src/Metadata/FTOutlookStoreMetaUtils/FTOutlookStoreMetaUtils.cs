@@ -63,12 +63,12 @@ namespace JaldaRel.Helpers.Metadata.FTOutlookStoreMetaUtils
             {
                 if (null != metaItem)
                 {
-                    Marshal.ReleaseComObject(metaItem);
+                    FTComObjects.ReleaseComObject(metaItem);
                 }
 
                 if (null != metaFolder)
                 {
-                    Marshal.ReleaseComObject(metaFolder);
+                    FTComObjects.ReleaseComObject(metaFolder);
                 }
             }
         }
@@ -104,12 +104,12 @@ namespace JaldaRel.Helpers.Metadata.FTOutlookStoreMetaUtils
             {
                 if (null != metaItem)
                 {
-                    Marshal.FinalReleaseComObject(metaItem);
+                    FTComObjects.ReleaseComObject(metaItem);
                 }
 
                 if (null != metaFolder)
                 {
-                    Marshal.FinalReleaseComObject(metaFolder);
+                    FTComObjects.ReleaseComObject(metaFolder);
                 }
 
                 // cleanup redemption
@@ -117,6 +117,29 @@ namespace JaldaRel.Helpers.Metadata.FTOutlookStoreMetaUtils
                 GC.WaitForPendingFinalizers();
                 GC.Collect();
                 GC.WaitForPendingFinalizers();
+            }
+        }
+
+        /// <summary>
+        /// Reads the hidden item of the store file at storePath through a session of its own. A
+        /// file that cannot be opened this way yields an empty string, as a missing item does.
+        /// </summary>
+        public static string GetRDOHiddenMeta(string storePath)
+        {
+            RDOSession session = new RDOSession();
+            try
+            {
+                return GetRDOHiddenMeta(session.LogonPstStore(storePath));
+            }
+            catch (Exception)
+            {
+                return string.Empty;
+            }
+            finally
+            {
+                if (session.LoggedOn)
+                    session.Logoff();
+                FTComObjects.ReleaseComObject(session);
             }
         }
 

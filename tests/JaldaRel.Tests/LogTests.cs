@@ -1,0 +1,112 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using JaldaRel.Log;
+using Xunit;
+
+namespace JaldaRel.Tests
+{
+    /// <summary>The log (002): local, debug and per-profile server logs, and size upkeep.</summary>
+    public class LogTests : IDisposable
+    {
+        private static string LogName(string folder, string app, string profile = null)
+        {
+            var name = app + "_" + Environment.UserName + "_" + Environment.MachineName + (profile == null ? "" : "_" + profile) + ".log";
+            return Path.Combine(folder, name);
+        }
+
+        public void Dispose()
+        {
+            FTLog.FlushAndDispose();
+            Trace.Listeners.Clear();
+        }
+
+        [Fact]
+        public void LocalAndDebugLinesReachTheirFiles()
+        {
+            var folder = Path.Combine(TestPaths.NewFolder(), "logs");
+            FTLog.Configure(folder, "app", 0, 0);
+            FTLog.Debug("hidden before debug is on");
+            FTLog.ConfigureDebug(folder, 0, 0);
+            FTLog.Error("an error");
+            FTLog.Information("some information");
+            FTLog.Debug("a debug line");
+            FTLog.Debug("a debug error", true);
+            FTLog.Error("wrapped", new InvalidOperationException("inner failure"));
+            FTLog.EmptyLine();
+            FTLog.FlushAndDispose();
+
+            var local = File.ReadAllText(LogName(folder, "app"));
+            Assert.Contains("Error: ", local);
+            Assert.Contains("an error", local);
+            Assert.Contains("Information: ", local);
+            Assert.Contains("inner failure", local);
+            Assert.Contains("a debug error", local);
+            Assert.DoesNotContain("a debug line", local);
+            Assert.Contains(Environment.NewLine + Environment.NewLine, local);
+
+            var debug = File.ReadAllText(Path.Combine(folder, "debug.log"));
+            Assert.Contains("Debug: ", debug);
+            Assert.Contains("a debug line", debug);
+            Assert.Contains("some information", debug);
+            Assert.DoesNotContain("hidden before debug is on", debug);
+        }
+
+        [Fact]
+        public void ServerLinesGoToTheProfilesFileAndToEveryServerLogWithoutAProfile()
+        {
+            var root = TestPaths.NewFolder();
+            var server = TestPaths.NewFolder();
+            FTLog.Configure(root, server, "srv", "Work", 0, 0);
+            FTLog.ServerInformation("started", server, "Work", 0, 0);
+            FTLog.ServerError("failed", server, "Home", 0, 0);
+            FTLog.EmptyLineServer(server, "Home", 0, 0);
+            FTLog.ServerInformation("to all", server, null, 0, 0);
+
+            var work = File.ReadAllText(LogName(server, "srv", "Work"));
+            var home = File.ReadAllText(LogName(server, "srv", "Home"));
+            Assert.Contains("Info:\tstarted", work);
+            Assert.Contains("Error:\tfailed", home);
+            Assert.DoesNotContain("failed", work);
+            Assert.Contains("to all", work);
+            Assert.Contains("to all", home);
+            Assert.Contains("Server log", File.ReadAllText(LogName(root, "srv")));
+        }
+
+        [Fact]
+        public void ALogPastItsLimitIsCutToItsTailAndTheWholeKeptAside()
+        {
+            var folder = TestPaths.NewFolder();
+            var file = Path.Combine(folder, "big.log");
+            File.WriteAllText(file, string.Concat(Enumerable.Range(0, 400).Select(i => "line " + i + "\n")));
+            long before = new FileInfo(file).Length;
+
+            FTLog.TruncateLogs(folder, 1, 1);
+
+            var kept = File.ReadAllText(file);
+            Assert.True(kept.Length < 1024 && kept.Length > 900);
+            Assert.EndsWith("line 399\n", kept);
+            Assert.StartsWith("line ", kept);
+            Assert.Equal(before, new FileInfo(Path.Combine(folder, "big_old.txt")).Length);
+
+            var small = Path.Combine(folder, "small.log");
+            File.WriteAllText(small, "short\n");
+            FTLog.TruncateLogs(folder, 1, 1);
+            Assert.Equal("short\n", File.ReadAllText(small));
+        }
+
+        [Fact]
+        public void TheSizeCheckingListenerCutsItsFileOnTheFirstWriteOverTheLimit()
+        {
+            var file = Path.Combine(TestPaths.NewFolder(), "checked.log");
+            File.WriteAllText(file, new string('x', 3000) + "\n" + new string('y', 600) + "\n");
+            var listener = new CheckSizeTraceListener("checked", file, 2, 1);
+            listener.WriteLine("after");
+            var text = File.ReadAllText(file);
+            Assert.DoesNotContain("x", text);
+            Assert.Contains("yyyy", text);
+            Assert.Contains("after", text);
+        }
+    }
+}

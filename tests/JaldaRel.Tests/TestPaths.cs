@@ -1,0 +1,24 @@
+using System;
+using System.IO;
+
+namespace JaldaRel.Tests
+{
+    /// <summary>
+    /// Every test works in folders of its own under one temporary root, which is also the user's
+    /// application data folder (XDG_CONFIG_HOME) for the code under test.
+    /// </summary>
+    internal static class TestPaths
+    {
+        private static readonly string Root = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "jaldarel-tests-" + Guid.NewGuid().ToString("N"))).FullName;
+
+        static TestPaths()
+        {
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Root, "config"));
+        }
+
+        public static string NewFolder()
+        {
+            return Directory.CreateDirectory(Path.Combine(Root, Guid.NewGuid().ToString("N"))).FullName;
+        }
+    }
+}
