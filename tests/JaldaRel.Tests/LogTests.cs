@@ -3,6 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using JaldaRel.Log;
+using Redemption;
 using Xunit;
 
 namespace JaldaRel.Tests
@@ -107,6 +108,43 @@ namespace JaldaRel.Tests
             Assert.DoesNotContain("x", text);
             Assert.Contains("yyyy", text);
             Assert.Contains("after", text);
+        }
+
+        [Fact]
+        public void AProblemReportIsSentWithTheLogsAttached()
+        {
+            var folder = TestPaths.NewFolder();
+            TestPaths.UseProfiles("[Outlook]\npst=" + Path.Combine(folder, "Personal.pst"));
+            var logs = Path.Combine(folder, "logs");
+            FTLog.Configure(logs, "report", 0, 0);
+            FTLog.Information("something to report");
+            File.WriteAllText(Path.Combine(logs, "other.log"), "more");
+            File.WriteAllText(Path.Combine(logs, "notes.txt"), "not a log");
+
+            FTLog.ReportProblem("support@example.com", "Problem report", "first\\nsecond", new RDOSession());
+
+            var session = new RDOSession();
+            session.Logon();
+            Assert.Equal(0, session.GetDefaultFolder(rdoDefaultFolders.olFolderOutbox).Items.Count);
+            var sent = session.GetDefaultFolder(rdoDefaultFolders.olFolderSentMail).Items;
+            Assert.Equal(1, sent.Count);
+            var mail = sent[1];
+            Assert.Equal("support@example.com", mail.To);
+            Assert.Equal("Problem report", mail.Subject);
+            Assert.Equal("first\nsecond", mail.Body);
+            var names = Enumerable.Range(1, mail.Attachments.Count).Select(i => mail.Attachments[i].FileName).OrderBy(n => n).ToList();
+            Assert.Equal(new[] { "other.log", Path.GetFileName(LogName(logs, "report")) }.OrderBy(n => n), names);
+        }
+
+        [Fact]
+        public void AProblemReportFromAPasswordProtectedDefaultStoreFails()
+        {
+            var pst = Path.Combine(TestPaths.NewFolder(), "Secret.pst");
+            File.WriteAllText(pst, "<pst name=\"Secret\" password=\"pw\" />");
+            TestPaths.UseProfiles("[Outlook]\npst=" + pst);
+
+            var ex = Assert.Throws<Exception>(() => FTLog.ReportProblem("support@example.com", "Problem", "body", new RDOSession()));
+            Assert.Equal("Unable to send the problem report. Default Outlook PST is password-protected.", ex.Message);
         }
     }
 }

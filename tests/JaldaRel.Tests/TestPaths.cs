@@ -16,6 +16,14 @@ namespace JaldaRel.Tests
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Root, "config"));
         }
 
+        /// <summary>Makes these the Redemption stand-in's profiles (see stubs/Redemption).</summary>
+        public static void UseProfiles(string profiles)
+        {
+            var file = Path.Combine(NewFolder(), "profiles.ini");
+            File.WriteAllText(file, profiles);
+            Environment.SetEnvironmentVariable("REDEMPTION_PROFILES", file);
+        }
+
         public static string NewFolder()
         {
             return Directory.CreateDirectory(Path.Combine(Root, Guid.NewGuid().ToString("N"))).FullName;
