@@ -24,6 +24,14 @@ namespace JaldaRel.Tests
             Environment.SetEnvironmentVariable("REDEMPTION_PROFILES", file);
         }
 
+        /// <summary>A store file for the Redemption stand-in, with a password when one is given.</summary>
+        public static string NewPst(string folder, string name, string password = null)
+        {
+            var path = Path.Combine(folder, name + ".pst");
+            File.WriteAllText(path, "<pst name=\"" + name + "\"" + (password == null ? "" : " password=\"" + password + "\"") + " />");
+            return path;
+        }
+
         public static string NewFolder()
         {
             return Directory.CreateDirectory(Path.Combine(Root, Guid.NewGuid().ToString("N"))).FullName;
