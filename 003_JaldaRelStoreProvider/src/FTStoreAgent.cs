@@ -311,7 +311,7 @@ namespace JaldaRel.StoreProvider
                 if (guid != Guid.Empty)
                 {
                     destMetaData = StoreMetaUtils.FindDestinationStoreFile(guid, rightRootPath, srcStorePath, true);
-                    sourceMetaData = new StoreMetaData { GUID = guid };
+                    sourceMetaData = new StoreMetaData { GUID = guid, DestGUID = destMetaData == null ? Guid.Empty : destMetaData.GUID };
                 }
                 else
                 {
@@ -569,9 +569,9 @@ namespace JaldaRel.StoreProvider
                 if (extension.ToLower().Equals(".ost"))
                 {
                     extension = ".pst";
-                    // An OST backup is named after its store name and placed in the folder that
-                    // holds leftRootPath, not under rightRootPath.
-                    retval = Path.Combine(Path.GetDirectoryName(leftRootPath),
+                    // An OST backup is named after its store name and placed in the backup root,
+                    // given with its trailing separator, as the settings give it.
+                    retval = Path.Combine(Path.GetDirectoryName(rightRootPath),
                         FTOutlookProvider.GetPSTDisplayName(srcStorePath) + extension);
                 }
                 else

@@ -1,10 +1,10 @@
 namespace JaldaRel.PstBackup.Data.Enums
 {
     /// <summary>
-    /// Kinds of mail data file, named after their extension.
+    /// The kinds of mail data file, each given by its file extension without the dot.
     /// </summary>
-    public enum OutlookFileType
+    public static class OutlookFileType
     {
-        OLFT_OST
+        public const string OLFT_OST = "ost";
     }
 }
