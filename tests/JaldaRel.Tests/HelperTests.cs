@@ -34,6 +34,7 @@ namespace JaldaRel.Tests
                 read = null;
                 Assert.False(RegistryHelper.ReadRegistryValue(hive, key, "Name", ref read));
                 Assert.False(RegistryHelper.ReadRegistryValue(hive, key + @"\missing", "Name", ref read));
+                (hive == 1 ? Registry.CurrentUser : Registry.LocalMachine).DeleteSubKeyTree(key);
             }
 
             using (var mail = Registry.CurrentUser.CreateSubKey(@"Software\Clients\Mail"))
