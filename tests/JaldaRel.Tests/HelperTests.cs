@@ -112,6 +112,8 @@ namespace JaldaRel.Tests
                 }
             }) { IsBackground = true }.Start();
 
+            // The local server is reached directly, whatever proxy the machine sets.
+            WebRequest.DefaultWebProxy = null;
             using (var downloader = new FTNewsDownloader())
             {
                 var received = new ManualResetEvent(false);
