@@ -39,6 +39,17 @@ namespace JaldaRel.Tests
             return box;
         }
 
+        /// <summary>Starts the wait, puts the items on the server a second later and returns its result.</summary>
+        private async Task<bool> CompletesOnceTheServerHasThem(Func<bool> isSyncCompleted)
+        {
+            var waiting = Task.Run(isSyncCompleted);
+            await Task.Delay(1000);
+            Assert.False(waiting.IsCompleted);
+            File.Copy(Ost, Server);
+            Assert.Same(waiting, await Task.WhenAny(waiting, Task.Delay(30000)));
+            return await waiting;
+        }
+
         private void Log(string message)
         {
             lock (messages)
@@ -51,12 +62,7 @@ namespace JaldaRel.Tests
             var box = OpenMailbox(out var ids);
             var observer = new Observer(ids, box, Path.Combine(folder, "sync.db"), Log, 1);
             Assert.Equal(3, observer.TotalCount);
-            var waiting = Task.Run(() => observer.IsSyncCompleted());
-            await Task.Delay(1000);
-            Assert.False(waiting.IsCompleted);
-            File.Copy(Ost, Server);
-            Assert.Same(waiting, await Task.WhenAny(waiting, Task.Delay(30000)));
-            Assert.True(await waiting);
+            Assert.True(await CompletesOnceTheServerHasThem(() => observer.IsSyncCompleted()));
             Assert.Equal(3, observer.SyncedCount);
             Assert.Contains("No response from server so far... Waiting...", messages);
             Assert.Contains("100 % completed...", messages);
@@ -87,12 +93,7 @@ namespace JaldaRel.Tests
             var box = OpenMailbox(out var ids);
             var observer = new SyncFolderObserver(ids, box, new MAPIUtils(), Path.Combine(folder, "folders.db"), Log, 1);
             Assert.Equal(3, observer.TotalCount);
-            var waiting = Task.Run(() => observer.IsSyncCompleted());
-            await Task.Delay(1000);
-            Assert.False(waiting.IsCompleted);
-            File.Copy(Ost, Server);
-            Assert.Same(waiting, await Task.WhenAny(waiting, Task.Delay(30000)));
-            Assert.True(await waiting);
+            Assert.True(await CompletesOnceTheServerHasThem(() => observer.IsSyncCompleted()));
             Assert.Empty(new SyncDatabase(Path.Combine(folder, "folders.db")).GetAllSyncData());
 
             var cancelled = new SyncFolderObserver(new List<string> { "00FF" }, box, new MAPIUtils(), Path.Combine(folder, "unknown.db"), Log, 1) { CancelSync = () => true };

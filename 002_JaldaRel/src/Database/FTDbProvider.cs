@@ -39,7 +39,8 @@ namespace JaldaRel.Database
             return connection;
         }
 
-        private static T Query<T>(string sql, T fallback, Func<object, T> convert, params object[] values)
+        /// <summary>Runs the work on the command for sql with its values @p0, @p1...; fallback on error.</summary>
+        private static T Run<T>(string sql, T fallback, Func<SQLiteCommand, T> work, params object[] values)
         {
             try
             {
@@ -49,8 +50,7 @@ namespace JaldaRel.Database
                     cmd.CommandText = sql;
                     for (int i = 0; i < values.Length; i++)
                         cmd.Parameters.AddWithValue("@p" + i, values[i]);
-                    var value = cmd.ExecuteScalar();
-                    return value == null || value is DBNull ? fallback : convert(value);
+                    return work(cmd);
                 }
             }
             catch (Exception ex)
@@ -60,23 +60,18 @@ namespace JaldaRel.Database
             }
         }
 
+        private static T Query<T>(string sql, T fallback, Func<object, T> convert, params object[] values)
+        {
+            return Run(sql, fallback, cmd =>
+            {
+                var value = cmd.ExecuteScalar();
+                return value == null || value is DBNull ? fallback : convert(value);
+            }, values);
+        }
+
         private static void Execute(string sql, params object[] values)
         {
-            try
-            {
-                using (var connection = Open())
-                using (var cmd = connection.CreateCommand())
-                {
-                    cmd.CommandText = sql;
-                    for (int i = 0; i < values.Length; i++)
-                        cmd.Parameters.AddWithValue("@p" + i, values[i]);
-                    cmd.ExecuteNonQuery();
-                }
-            }
-            catch (Exception ex)
-            {
-                FTLog.Error(ex);
-            }
+            Run(sql, 0, cmd => cmd.ExecuteNonQuery(), values);
         }
 
         public static string GetPassword(string filePath)
@@ -115,24 +110,15 @@ namespace JaldaRel.Database
         public static Dictionary<Guid, Guid> GetStoreIDList()
         {
             var result = new Dictionary<Guid, Guid>();
-            try
+            return Run("SELECT SrcGUID, DestGUID FROM tblStorePairs", result, cmd =>
             {
-                using (var connection = Open())
-                using (var cmd = connection.CreateCommand())
+                using (var reader = cmd.ExecuteReader())
                 {
-                    cmd.CommandText = "SELECT SrcGUID, DestGUID FROM tblStorePairs";
-                    using (var reader = cmd.ExecuteReader())
-                    {
-                        while (reader.Read())
-                            result[new Guid(reader.GetString(0))] = new Guid(reader.GetString(1));
-                    }
+                    while (reader.Read())
+                        result[new Guid(reader.GetString(0))] = new Guid(reader.GetString(1));
                 }
-            }
-            catch (Exception ex)
-            {
-                FTLog.Error(ex);
-            }
-            return result;
+                return result;
+            });
         }
 
         /// <summary>Drops every pair these stores are part of, and their GUIDs and hashes.</summary>

@@ -22,9 +22,10 @@ namespace JaldaRel.FileSystem
                 return false;
             if (path.StartsWith(@"\\") || path.StartsWith("//"))
                 return true;
-            if (!IsThisUNCPath(path))
+            var unc = GetUNCPath(path);
+            if (unc == path)
                 return false;
-            path = GetUNCPath(path);
+            path = unc;
             return true;
         }
 
