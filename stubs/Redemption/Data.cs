@@ -235,6 +235,9 @@ namespace Redemption
             }
         }
 
+        /// <summary>Every folder of the store, as last read or written.</summary>
+        public IEnumerable<FolderData> AllFolders { get { return index.Values.OfType<FolderData>(); } }
+
         public FolderData Folder(string id)
         {
             Refresh();

@@ -59,37 +59,22 @@ namespace Redemption
 
         public RDOItems Items { get { return new RDOItems(this); } }
 
-        public string DefaultMessageClass
+        /// <summary>The message class and item type of each folder class but mail's.</summary>
+        private static readonly Dictionary<string, (string MessageClass, rdoItemType ItemType)> ItemKinds = new Dictionary<string, (string, rdoItemType)>
         {
-            get
-            {
-                switch (Data.Class)
-                {
-                    case "IPF.Appointment": return "IPM.Appointment";
-                    case "IPF.Contact": return "IPM.Contact";
-                    case "IPF.Journal": return "IPM.Activity";
-                    case "IPF.StickyNote": return "IPM.StickyNote";
-                    case "IPF.Task": return "IPM.Task";
-                    default: return "IPM.Note";
-                }
-            }
+            { "IPF.Appointment", ("IPM.Appointment", rdoItemType.olAppointmentItem) }, { "IPF.Contact", ("IPM.Contact", rdoItemType.olContactItem) },
+            { "IPF.Journal", ("IPM.Activity", rdoItemType.olJournalItem) }, { "IPF.StickyNote", ("IPM.StickyNote", rdoItemType.olNoteItem) },
+            { "IPF.Task", ("IPM.Task", rdoItemType.olTaskItem) }
+        };
+
+        private (string MessageClass, rdoItemType ItemType) ItemKind
+        {
+            get { return ItemKinds.TryGetValue(Data.Class, out var kind) ? kind : ("IPM.Note", rdoItemType.olMailItem); }
         }
 
-        public int DefaultItemType
-        {
-            get
-            {
-                switch (Data.Class)
-                {
-                    case "IPF.Appointment": return (int)rdoItemType.olAppointmentItem;
-                    case "IPF.Contact": return (int)rdoItemType.olContactItem;
-                    case "IPF.Journal": return (int)rdoItemType.olJournalItem;
-                    case "IPF.StickyNote": return (int)rdoItemType.olNoteItem;
-                    case "IPF.Task": return (int)rdoItemType.olTaskItem;
-                    default: return (int)rdoItemType.olMailItem;
-                }
-            }
-        }
+        public string DefaultMessageClass { get { return ItemKind.MessageClass; } }
+
+        public int DefaultItemType { get { return (int)ItemKind.ItemType; } }
 
         /// <summary>Messages whose PR_MESSAGE_FLAGS lack MSGFLAG_READ.</summary>
         public int UnReadItemCount { get { return Data.Messages.Count(m => ((m.Props.Get(0x0E070003) as int?) & 1) == 0); } }
@@ -131,17 +116,9 @@ namespace Redemption
             if (data.Folders.Any(c => string.Equals(c.Name, Name, StringComparison.OrdinalIgnoreCase)))
                 throw Session.Error(0x80040604, "MAPI_E_COLLISION", "A folder named " + Name + " already exists.", 0);
             string cls = Type as string;
-            if (Type is rdoDefaultFolders || Type is int)
-            {
-                switch ((rdoDefaultFolders)Convert.ToInt32(Type))
-                {
-                    case rdoDefaultFolders.olFolderCalendar: cls = "IPF.Appointment"; break;
-                    case rdoDefaultFolders.olFolderContacts: cls = "IPF.Contact"; break;
-                    case rdoDefaultFolders.olFolderJournal: cls = "IPF.Journal"; break;
-                    case rdoDefaultFolders.olFolderNotes: cls = "IPF.StickyNote"; break;
-                    case rdoDefaultFolders.olFolderTasks: cls = "IPF.Task"; break;
-                }
-            }
+            string[] kind;
+            if ((Type is rdoDefaultFolders || Type is int) && RDOStore.DefaultFolders.TryGetValue(((rdoDefaultFolders)Convert.ToInt32(Type)).ToString(), out kind))
+                cls = kind[1];
             var pst = parent.Pst;
             var folder = new FolderData { Id = pst.NewId(), Name = Name, Class = cls ?? "IPF.Note", Parent = data };
             data.Folders.Add(folder);

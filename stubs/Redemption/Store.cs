@@ -13,7 +13,8 @@ namespace Redemption
     public class RDOStore : IRDOStore
     {
         private const int MAPI_NO_CACHE = 0x200;
-        private static readonly Dictionary<string, string[]> DefaultFolders = new Dictionary<string, string[]>
+        /// <summary>Each default folder kind's name and folder class.</summary>
+        internal static readonly Dictionary<string, string[]> DefaultFolders = new Dictionary<string, string[]>
         {
             { "olFolderDeletedItems", new[] { "Deleted Items", "IPF.Note" } }, { "olFolderOutbox", new[] { "Outbox", "IPF.Note" } },
             { "olFolderSentMail", new[] { "Sent Items", "IPF.Note" } }, { "olFolderInbox", new[] { "Inbox", "IPF.Note" } },
@@ -69,15 +70,7 @@ namespace Redemption
             Check();
             Data.Refresh();
             var kind = FolderType.ToString();
-            var all = new List<FolderData>();
-            var stack = new Stack<FolderData>(new[] { Data.Root });
-            while (stack.Count > 0)
-            {
-                var f = stack.Pop();
-                all.Add(f);
-                foreach (var c in f.Folders) stack.Push(c);
-            }
-            var folder = all.FirstOrDefault(f => f.Default == kind);
+            var folder = Data.AllFolders.FirstOrDefault(f => f.Default == kind);
             if (folder == null)
             {
                 var spec = DefaultFolders[kind];
