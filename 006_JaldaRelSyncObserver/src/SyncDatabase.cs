@@ -107,8 +107,8 @@ namespace JaldaRel.SyncObserver
         }
 
         /// <summary>
-        /// Entry IDs are the keys, so a duplicate entryID row makes Add throw; the catch then
-        /// returns the entries read so far.
+        /// Entry IDs are the keys; a repeated entryID row keeps one entry, the last one read, and
+        /// the rows after it are still read.
         /// </summary>
         public Dictionary<string, bool> GetAllSyncData(bool getOnlyNotSynced = false)
         {
@@ -142,7 +142,7 @@ namespace JaldaRel.SyncObserver
                         {
                             while (sqliteDatareader.Read())
                             {
-                                allSyncData.Add(sqliteDatareader.GetString(0), sqliteDatareader.GetBoolean(1));
+                                allSyncData[sqliteDatareader.GetString(0)] = sqliteDatareader.GetBoolean(1);
                             }
                         }
                         cmd.Parameters.Clear();

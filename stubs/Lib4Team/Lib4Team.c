@@ -11,6 +11,7 @@
 #include <fnmatch.h>
 #include <stdio.h>
 #include <string.h>
+#include <sys/stat.h>
 #include <time.h>
 #include <zlib.h>
 
@@ -110,16 +111,29 @@ static int pack_file(gzFile gz, const char *path)
     return 1;
 }
 
+static int same_file(const char *path, const struct stat *other)
+{
+    struct stat st;
+    return stat(path, &st) == 0 && st.st_dev == other->st_dev && st.st_ino == other->st_ino;
+}
+
 /* Packs the log (unless skipped) and every file matching a mask into "<log>.gz", or
- * "<first dir>/logs.gz" when there is no log, and returns that path. */
+ * "<first dir>/logs.gz" when there is no log, and returns that path. The pack is written beside
+ * it first and only replaces an earlier pack when something was packed; neither file is packed
+ * into itself, however its folder is written. */
 int LibToolsCompressLogs(void *h, int skipMain, int cOther, const char **dirs, const char **masks, char *out, int cchOut)
 {
     char target[1200];
     if (log_path[0]) snprintf(target, sizeof(target), "%s.gz", log_path);
     else if (cOther > 0 && dirs && dirs[0]) snprintf(target, sizeof(target), "%s/logs.gz", dirs[0]);
     else return L4T_E_NO_LOG;
-    gzFile gz = gzopen(target, "wb");
+    char part[1210];
+    snprintf(part, sizeof(part), "%s.part", target);
+    gzFile gz = gzopen(part, "wb");
     if (!gz) return L4T_E_NO_LOG;
+    struct stat self, old;
+    int hasOld = stat(target, &old) == 0;
+    stat(part, &self);
     int packed = 0;
     if (!skipMain && log_path[0]) packed += pack_file(gz, log_path);
     for (int i = 0; i < cOther; i++) {
@@ -131,12 +145,12 @@ int LibToolsCompressLogs(void *h, int skipMain, int cOther, const char **dirs, c
             if (e->d_type != DT_REG) continue;
             if (fnmatch(masks[i] ? masks[i] : "*", e->d_name, 0) != 0) continue;
             snprintf(path, sizeof(path), "%s/%s", dirs[i], e->d_name);
-            if (strcmp(path, target) != 0) packed += pack_file(gz, path);
+            if (!same_file(path, &self) && !(hasOld && same_file(path, &old))) packed += pack_file(gz, path);
         }
         closedir(d);
     }
     gzclose(gz);
-    if (!packed) { remove(target); return L4T_E_NO_LOG; }
+    if (!packed || rename(part, target) != 0) { remove(part); return L4T_E_NO_LOG; }
     if (out && cchOut > 0) snprintf(out, cchOut, "%s", target);
     return L4T_OK;
 }

@@ -80,15 +80,15 @@ namespace JaldaRel.Tests
         {
             var folder = TestPaths.NewFolder();
             var file = Path.Combine(folder, "big.log");
-            File.WriteAllText(file, string.Concat(Enumerable.Range(0, 400).Select(i => "line " + i + "\n")));
+            File.WriteAllText(file, string.Concat(Enumerable.Range(0, 400).Select(i => "Müller " + i + "\n")));
             long before = new FileInfo(file).Length;
 
             FTLog.TruncateLogs(folder, 1, 1);
 
             var kept = File.ReadAllText(file);
-            Assert.True(kept.Length < 1024 && kept.Length > 900);
-            Assert.EndsWith("line 399\n", kept);
-            Assert.StartsWith("line ", kept);
+            Assert.InRange(new FileInfo(file).Length, 900, 1023);
+            Assert.EndsWith("Müller 399\n", kept);
+            Assert.StartsWith("Müller ", kept);
             Assert.Equal(before, new FileInfo(Path.Combine(folder, "big_old.txt")).Length);
 
             var small = Path.Combine(folder, "small.log");

@@ -26,6 +26,8 @@ namespace JaldaRel.Tests
             Assert.True(FTOutlookStoreMetaUtils.ExistsRDOHiddenMeta(store));
             Assert.Equal(meta.GUID, StoreMetaUtils.GetMetaDataForStore(store).GUID);
             Assert.Null(StoreMetaUtils.GetMetaDataForStore(path));
+            Assert.Null(StoreMetaUtils.GetMetaDataForStore(Path.Combine(folder, "NoSuchStore.pst")));
+            Assert.False(File.Exists(Path.Combine(folder, "NoSuchStore.pst")));
             session.Logoff();
             Assert.Equal("/backup/Source.pst", StoreMetaUtils.GetMetaDataForStore(path).DestPath);
 
@@ -34,6 +36,7 @@ namespace JaldaRel.Tests
             Assert.Equal(meta.GUID, StoreMetaUtils.GetMetaDataForFile(path, MetaDataLocation.MetaFile).GUID);
             Assert.Null(StoreMetaUtils.GetMetaDataForFile(path, MetaDataLocation.NTFSStream));
             var other = new StoreMetaData { GUID = Guid.NewGuid() };
+            StoreMetaUtils.SetMetaDataForFile(path, meta, MetaDataLocation.NTFSStream);
             StoreMetaUtils.SetMetaDataForFile(path, other, MetaDataLocation.NTFSStream);
             Assert.True(File.Exists(path + ":SPB_Metadata"));
             Assert.Equal(other.GUID, StoreMetaUtils.GetMetaDataForFile(path, MetaDataLocation.NTFSStream | MetaDataLocation.MetaFile).GUID);

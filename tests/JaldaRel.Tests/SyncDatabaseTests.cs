@@ -18,16 +18,19 @@ namespace JaldaRel.Tests
             db.UpdateLastSyncData("AB01", false);
             db.UpdateLastSyncData("AB02", false);
             db.UpdateLastSyncData("AB03", false);
-            Assert.Equal(3, db.GetAllSyncData().Count);
-            Assert.Equal(3, db.GetAllSyncData(true).Count);
+            db.UpdateLastSyncData("AB01", false);
+            db.UpdateLastSyncData("AB04", false);
+            Assert.Equal(4, db.GetAllSyncData().Count);
+            Assert.Equal(4, db.GetAllSyncData(true).Count);
             Assert.False(db.IsLastSyncCompleted("AB01"));
             Assert.False(db.IsLastSyncCompleted("unknown"));
 
             db.UpdateLastSyncData("AB01", true);
             db.RemoveFromDatabase("AB02");
             var left = db.GetAllSyncData(true);
-            Assert.Single(left);
+            Assert.Equal(2, left.Count);
             Assert.False(left["AB03"]);
+            Assert.False(left["AB04"]);
         }
 
         [Fact]

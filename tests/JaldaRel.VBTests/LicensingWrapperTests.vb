@@ -110,14 +110,16 @@ Public Class LicensingWrapperTests
 
         File.WriteAllText(Path.Combine(dir, "other.txt"), "other log")
         Dim packed As String = Nothing
-        Dim mask As New CLib4TeamEx.FileSearchMask With {.sDir = dir, .sNameExtMask = "*.txt"}
+        Dim mask As New CLib4TeamEx.FileSearchMask With {.sDir = dir & "/", .sNameExtMask = "*"}
         Assert.Equal(0, lic.CompressLogs(packed, False, {mask}))
         Using gz As New GZipStream(File.OpenRead(packed), CompressionMode.Decompress), reader As New StreamReader(gz)
             Dim all = reader.ReadToEnd()
             Assert.Contains("second", all)
             Assert.Contains("other log", all)
         End Using
+        Dim first = packed
         Assert.Equal(NoLog, lic.CompressLogs(packed, True, {New CLib4TeamEx.FileSearchMask With {.sDir = dir, .sNameExtMask = "*.none"}}))
         Assert.Equal("", packed)
+        Assert.True(File.Exists(first))
     End Sub
 End Class

@@ -956,9 +956,9 @@ namespace JaldaRel.Log
                                         //read the first line because it's important to discard partial line
                                         sr.ReadLine();
 
-                                        //Takes the last ms.Capacity bytes into a MemoryStream.
-                                        while (sr.Peek() != -1)
-                                            ms.WriteByte((byte)sr.Read());
+                                        //Takes the last ms.Capacity bytes into a MemoryStream, as the same UTF-8 text.
+                                        byte[] tail = System.Text.Encoding.UTF8.GetBytes(sr.ReadToEnd());
+                                        ms.Write(tail, 0, tail.Length);
                                     }
                                     finally
                                     { sr.Close(); }

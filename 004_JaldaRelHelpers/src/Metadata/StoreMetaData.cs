@@ -549,9 +549,8 @@ namespace JaldaRel.Helpers.Metadata
                 {
                     FTFileSystemInfo ftFS = new FTFileSystemInfo(file);
 
-                    // OpenWrite does not truncate. If the new XML is shorter than the old content,
-                    // bytes from the old content remain after it.
-                    using (FileStream alternateDS = ftFS.GetAlternateDataStream(MetaName).OpenWrite())
+                    // Create truncates, so a shorter record leaves nothing of the old one behind.
+                    using (FileStream alternateDS = ftFS.GetAlternateDataStream(MetaName).Create())
                     {
                         using (StreamWriter sWriter = new StreamWriter(alternateDS))
                         {

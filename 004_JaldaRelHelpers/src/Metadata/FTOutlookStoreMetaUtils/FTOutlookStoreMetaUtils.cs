@@ -122,10 +122,13 @@ namespace JaldaRel.Helpers.Metadata.FTOutlookStoreMetaUtils
 
         /// <summary>
         /// Reads the hidden item of the store file at storePath through a session of its own. A
-        /// file that cannot be opened this way yields an empty string, as a missing item does.
+        /// file that is missing or cannot be opened this way yields an empty string, as a missing
+        /// item does; a missing file is not opened, since logging on would create it.
         /// </summary>
         public static string GetRDOHiddenMeta(string storePath)
         {
+            if (!System.IO.File.Exists(storePath))
+                return string.Empty;
             RDOSession session = new RDOSession();
             try
             {
