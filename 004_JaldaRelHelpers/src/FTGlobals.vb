@@ -29,8 +29,9 @@ Public Module FTGlobals
             Try
                 Dim rdoDefaultStore As Redemption.RDOPstStore = DirectCast(rdoSession.Stores.DefaultStore, Redemption.RDOPstStore)
                 pstFileName = Path.GetFileNameWithoutExtension(rdoDefaultStore.PstPath)
-                ' For example, "C:\Mail\Outlook.pst" gives "Outlook (Default).pst".
-                pstFileName = Path.ChangeExtension(pstFileName & " (Default)", "pst")
+                ' For example, "C:\Mail\Outlook.pst" gives "Outlook (Default).pst", and "J.Smith.pst"
+                ' gives "J.Smith (Default).pst".
+                pstFileName = pstFileName & " (Default).pst"
 
                 Try
                     FTComObjects.ReleaseComObject(rdoDefaultStore)

@@ -58,7 +58,7 @@ namespace JaldaRel.Helpers
                         {
                             foreach (XmlNode ad in ads.ChildNodes)
                             {
-                                if (ad.Attributes != null && !string.IsNullOrEmpty(ad.Attributes["imageURL"].Value))
+                                if (ad.Attributes != null && ad.Attributes["imageURL"] != null && !string.IsNullOrEmpty(ad.Attributes["imageURL"].Value))
                                 {
                                     string link = ad.Attributes["imageURL"].Value;
                                     MemoryStream ms = DownloadImage(link);
@@ -167,11 +167,17 @@ namespace JaldaRel.Helpers
                     }
                 }
                 outFile.Close();
+                isoFile.Close();
+                // The copy is read from its start, as Image.FromStream expects.
+                ms.Position = 0;
                 return ms;
             }
-            catch (Exception)
+            catch (Exception ex)
             {
-                return null;
+                // An image that cannot be cached is still shown from what was downloaded.
+                FTLog.Debug($"Error caching banner image: {ex.Message}", false);
+                imageStream.Position = 0;
+                return imageStream;
             }
 
         }

@@ -186,7 +186,7 @@ namespace JaldaRel.Helpers
                 RDOFolder retVal = null;
             	// The source walk runs in step with the destination walk. Once the source lacks a
             	// segment, sourceFolder becomes null and all deeper middle levels fall back to
-            	// "IPM.Note".
+            	// "IPF.Note".
             	RDOFolder sourceFolder = sourceStore.IPMRootFolder;
             	RDOFolder folderToSkip = null;
 
@@ -217,7 +217,7 @@ namespace JaldaRel.Helpers
                     }
                     else
                     {
-                        currentFolderType = folderToSkip != null ? GetRdoFolderTypeFromItemType(folderToSkip.DefaultMessageClass) : "IPM.Note";
+                        currentFolderType = folderToSkip != null ? GetRdoFolderTypeFromItemType(folderToSkip.DefaultMessageClass) : "IPF.Note";
                     }
 
                     try
@@ -656,9 +656,10 @@ namespace JaldaRel.Helpers
 		public static string GetStorePathFromID(string entryID)
 		{
             string retVal = string.Empty;
+            RDOSession session = null;
             try
             {
-                RDOSession session = new RDOSession();
+                session = new RDOSession();
                 session.Logon();
 
                 RDOPstStore rdoPstStore = session.GetStoreFromID(entryID) as RDOPstStore;
@@ -667,8 +668,6 @@ namespace JaldaRel.Helpers
                     retVal = rdoPstStore.PstPath;
                 }
 
-                // Logoff happens only inside the try, so a failure after Logon leaves that session
-                // for the runtime to release.
                 if (session.LoggedOn)
                     session.Logoff();
 
@@ -680,6 +679,10 @@ namespace JaldaRel.Helpers
             }
             catch (Exception)
             {
+                // A failure after Logon still logs the session off and releases it.
+                if (session != null && session.LoggedOn)
+                    session.Logoff();
+                FTComObjects.ReleaseComObject(session);
             }
             return retVal;
 		}
@@ -982,9 +985,9 @@ namespace JaldaRel.Helpers
                     try
                     {
                         // Both sides are passed through GetFullPath so that relative or
-                        // differently written paths to the same file compare equal. The comparison
-                        // stays case-sensitive.
-                        pathEquals = (string.Equals(Path.GetFullPath(pstStore), Path.GetFullPath(GetStorePath(store, false)))); //Deal with long paths
+                        // differently written paths to the same file compare equal. Letter case
+                        // is ignored, as in PathEquals.
+                        pathEquals = (string.Equals(Path.GetFullPath(pstStore), Path.GetFullPath(GetStorePath(store, false)), StringComparison.OrdinalIgnoreCase)); //Deal with long paths
                     }
                     catch (Exception)
                     {
@@ -1400,9 +1403,10 @@ namespace JaldaRel.Helpers
             {
                 try
                 {
-                    // A random folder name under the temp directory. The PST path below points
-                    // inside it.
+                    // A random folder under the temp directory, created here. The PST path below
+                    // points inside it.
                     var tmpPath = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+                    Directory.CreateDirectory(tmpPath);
 
                     // Logging out won't 100% release the locked pst, but we have to close the default backup pst
                     // and make sure there are no folder locks

@@ -45,22 +45,24 @@ Public Module FTOutlookSession
                             Return LogonPSTStore(Session, FilePath, DisplayName, Password)
                         End If
                     End If
-                    Dim frmLogon As New FormLogon
-                    frmLogon.FileName = IO.Path.GetFileName(FilePath)
-                    If (ex.Message.Length > 70) Then
-                        frmLogon.PSTName = ex.Message.Substring(70, ex.Message.Length - 70)
-                    End If
-                    Dim resVal As DialogResult = frmLogon.ShowDialog
-                    If (resVal = DialogResult.OK) Then
-                        If Not String.IsNullOrEmpty(frmLogon.Password) Then
-                            ' Only a password from the dialog can be saved, because the other
-                            ' retries pass SavePassword as False.
-                            Return LogonPSTStore(Session, FilePath, DisplayName, frmLogon.Password, frmLogon.SavePassword)
+                    ' Using disposes the dialog on every way out: the retry, the rethrow and the
+                    ' empty password.
+                    Using frmLogon As New FormLogon
+                        frmLogon.FileName = IO.Path.GetFileName(FilePath)
+                        If (ex.Message.Length > 70) Then
+                            frmLogon.PSTName = ex.Message.Substring(70, ex.Message.Length - 70)
                         End If
-                    Else
-                        Throw ex
-                    End If
-                    frmLogon.Dispose()
+                        Dim resVal As DialogResult = frmLogon.ShowDialog
+                        If (resVal = DialogResult.OK) Then
+                            If Not String.IsNullOrEmpty(frmLogon.Password) Then
+                                ' Only a password from the dialog can be saved, because the other
+                                ' retries pass SavePassword as False.
+                                Return LogonPSTStore(Session, FilePath, DisplayName, frmLogon.Password, frmLogon.SavePassword)
+                            End If
+                        Else
+                            Throw ex
+                        End If
+                    End Using
                 Else
                     Throw ex
                 End If

@@ -3,6 +3,7 @@ using System.IO;
 using System.Collections.Generic;
 using System.Xml;
 using System.Xml.Serialization;
+using JaldaRel.Log;
 
 namespace JaldaRel.Helpers
 {
@@ -96,9 +97,9 @@ namespace JaldaRel.Helpers
                     writer.Flush();
                 }
             }
-            catch
+            catch (Exception ex)
             {
-
+                FTLog.Error("Failed to save the folder filters.", ex);
             }
 
         }

@@ -343,7 +343,7 @@ namespace JaldaRel.Helpers
                 {
                     if (ignoredFolders.Count == filterManager.Filters[profileName][storePath].Folders.Count)
                     {
-                        if (filterManager.Filters[profileName][storePath].Folders.Cast<string>().Any(folderFilter => !ignoredFolders.Contains(new Folder(folderFilter, false))))
+                        if (filterManager.Filters[profileName][storePath].Folders.Any(folderFilter => !ignoredFolders.Exists(f => f.value == folderFilter.value)))
                         {
                             filterManager.Save();
                         }
@@ -481,6 +481,7 @@ namespace JaldaRel.Helpers
                             ? row.GetValue(0)
                             : row.GetValue(1));
                     Redemption.RDOFolder folder = null;
+                    Redemption.RDOFolders subFolders = null;
                     try
                     {
                         entryIds.Add(entryId);
@@ -492,7 +493,8 @@ namespace JaldaRel.Helpers
                             folder = store.GetFolderFromID(entryId);
                             // Recursion is depth-first, so a parent's id always comes before its
                             // descendants' ids in the returned list.
-                            entryIds.AddRange(CollectEntryIds(folder.Folders.MAPITable));
+                            subFolders = folder.Folders;
+                            entryIds.AddRange(CollectEntryIds(subFolders.MAPITable));
                         }
                     }
                     catch (Exception ex)
@@ -501,6 +503,7 @@ namespace JaldaRel.Helpers
                     }
                     finally
                     {
+                        ReleaseComObject(subFolders);
                         ReleaseComObject(folder);
                     }
                     row = (Array)t.GetRow();

@@ -83,7 +83,8 @@ namespace JaldaRel.Helpers
                     rk.Close();
                 }
                 
-                return true;
+                // A key that could not be opened means nothing was written.
+                return rk != null;
             }
             catch (Exception ex)
             {
@@ -166,6 +167,7 @@ namespace JaldaRel.Helpers
                 }
                 else
                 {
+                    ctlKeyDefaultMailClient?.Close();
                     ctlKeyDefaultMailClient = Registry.LocalMachine.OpenSubKey(@"Software\Clients\Mail", false);
                     if (ctlKeyDefaultMailClient != null)
                     {

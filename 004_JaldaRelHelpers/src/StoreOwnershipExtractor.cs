@@ -225,9 +225,9 @@ namespace JaldaRel.Helpers
                 {
                     try
                     {
-                        // A value that is not a string is added as null and counted like any other
-                        // address.
-                        result.Add(row[0] as string);
+                        // A value that is not a string, such as a missing address, is skipped.
+                        if (row[0] is string address)
+                            result.Add(address);
                     }
                     catch { }
                 }

@@ -56,12 +56,12 @@ namespace JaldaRel.Helpers
         public static string ToMilitaryStringTime(string timestring)
         {
             DateTime dt;
-            // A failed TryParse goes on to ParseExact, which throws if the text still does not
-            // match. If it does match, the result is dropped and an empty string is returned.
+            // A failed TryParse goes on to ParseExact with the system's short time pattern, which
+            // throws if the text still does not match.
             if (!DateTime.TryParse(timestring, out dt))
             {
                 dt = DateTime.ParseExact(timestring, GetSystemTimeFormat(TimeFormat.ShortTime), DateTimeFormatInfo.CurrentInfo);
-                return string.Empty;
+                return dt.ToString("HHmm");
             }
             
             // Example: "2:05 PM" gives "1405".

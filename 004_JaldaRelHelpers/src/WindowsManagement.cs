@@ -12,14 +12,20 @@ namespace JaldaRel.Helpers
             FTLog.Debug("[WindowsOrganization] Started to get windows organization.");
             try
             {
-                ManagementClass mc = new ManagementClass("Win32_OperatingSystem");
-                // Only the first operating system instance is read.
-                foreach (ManagementObject mo in mc.GetInstances())
+                using (ManagementClass mc = new ManagementClass("Win32_OperatingSystem"))
+                using (ManagementObjectCollection instances = mc.GetInstances())
                 {
-                    // A null Organization property throws here and is caught, so the result stays
-                    // empty.
-                    organization = mo["Organization"].ToString();
-                    break;
+                    // Only the first operating system instance is read.
+                    foreach (ManagementObject mo in instances)
+                    {
+                        using (mo)
+                        {
+                            // A null Organization property throws here and is caught, so the
+                            // result stays empty.
+                            organization = mo["Organization"].ToString();
+                        }
+                        break;
+                    }
                 }
             }
             catch (Exception e)

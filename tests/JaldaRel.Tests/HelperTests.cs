@@ -34,6 +34,7 @@ namespace JaldaRel.Tests
                 read = null;
                 Assert.False(RegistryHelper.ReadRegistryValue(hive, key, "Name", ref read));
                 Assert.False(RegistryHelper.ReadRegistryValue(hive, key + @"\missing", "Name", ref read));
+                Assert.False(RegistryHelper.WriteRegistryValue(hive, key + @"\missing", "Name", ref value));
                 (hive == 1 ? Registry.CurrentUser : Registry.LocalMachine).DeleteSubKeyTree(key);
             }
 

@@ -105,8 +105,8 @@ namespace JaldaRel.Helpers.Metadata
         }
 
         /// <summary>
-        /// Returns null when the file is missing or unreadable. Other exceptions, such as malformed
-        /// XML from the deserializer, are not caught here.
+        /// Returns null when the file is missing, unreadable or holds XML that does not
+        /// deserialize.
         /// </summary>
         private static StoreMetaData ReadFromFile(string file)
         {
@@ -124,6 +124,9 @@ namespace JaldaRel.Helpers.Metadata
             {
             }
             catch (IOException)
+            {
+            }
+            catch (InvalidOperationException)
             {
             }
 

@@ -22,7 +22,11 @@ namespace JaldaRel.Helpers.Metadata.FTOutlookStoreMetaUtils
 
             RDOStore store = rdoSession.Stores.DefaultStore;
 
-            CreateRDOHiddenMeta(store, "");
+            // The store's own record is written back, so the test keeps what the store holds.
+            CreateRDOHiddenMeta(store, GetRDOHiddenMeta(store));
+
+            rdoSession.Logoff();
+            FTComObjects.ReleaseComObject(rdoSession);
         }
 
         /// <summary>
@@ -189,9 +193,10 @@ namespace JaldaRel.Helpers.Metadata.FTOutlookStoreMetaUtils
         {
 
             RDOFolder retFolder;
+            RDOFolder folder = null;
             try
             {
-                RDOFolder folder = rdoStore.IPMRootFolder;
+                folder = rdoStore.IPMRootFolder;
 
                 // Looks only directly under the IPM root, so the folder must be created at that
                 // level for later lookups to find it.
@@ -217,6 +222,10 @@ namespace JaldaRel.Helpers.Metadata.FTOutlookStoreMetaUtils
             catch
             {
                 retFolder = null;
+            }
+            finally
+            {
+                FTComObjects.ReleaseComObject(folder);
             }
 
             return retFolder;
