@@ -23,6 +23,13 @@ namespace JaldaRel.Tests
             Trace.Listeners.Clear();
         }
 
+        /// <summary>A listener whose writes fail, as a closed one does.</summary>
+        private class FailingListener : TraceListener
+        {
+            public override void Write(string message) { throw new IOException("closed"); }
+            public override void WriteLine(string message) { throw new IOException("closed"); }
+        }
+
         [Fact]
         public void LocalAndDebugLinesReachTheirFiles()
         {
@@ -73,6 +80,12 @@ namespace JaldaRel.Tests
             Assert.Contains("to all", work);
             Assert.Contains("to all", home);
             Assert.Contains("Server log", File.ReadAllText(LogName(root, "srv")));
+
+            // A failed write rebuilds the listener on the profile's own file.
+            Trace.Listeners.Remove("ServerListenerWork");
+            Trace.Listeners.Add(new FailingListener { Name = "ServerListenerWork" });
+            FTLog.ServerInformation("after a failed write", server, "Work", 0, 0);
+            Assert.Contains("Info:\tafter a failed write", File.ReadAllText(LogName(server, "srv", "Work")));
         }
 
         [Fact]

@@ -20,10 +20,9 @@ namespace JaldaRel.Log
         {
             this.Name = aName;
             base.LogFileName = fileName;
-            // Sizes are in KB; int multiplication happens before the widening to long, so values
-            // above about 2 million KB overflow.
-            this.logSizeLimit = TruncateWhenExceed * 1024;//1024=in bytes
-            this.truncateToSize = TruncateLogsTo * 1024;
+            // Sizes are in KB, multiplied as long so that large limits do not overflow.
+            this.logSizeLimit = TruncateWhenExceed * 1024L;//1024=in bytes
+            this.truncateToSize = TruncateLogsTo * 1024L;
             this.counter = 0;
         }
 

@@ -730,10 +730,9 @@ namespace JaldaRel.Log
                             }
                             catch (Exception) { }
                         }
-                        // The path given here is the server folder, not a log file name, so the
-                        // rebuilt listener writes to a different file than ConfigureServerListener
-                        // builds.
-                        System.Diagnostics.Trace.Listeners.Add(CreateServerTraceListener(serverPath, profileName, TruncateLogsWhenExceed, TruncateLogsTo));
+                        // The listener is rebuilt as ConfigureServerListener builds it, so it writes
+                        // to the profile's log file in the server folder again.
+                        ConfigureServerListener(serverPath, appName, profileName, TruncateLogsWhenExceed, TruncateLogsTo);
                         serverTraceListener = System.Diagnostics.Trace.Listeners[ListenerNames.ServerListener + profileName];
                         if (serverTraceListener != null)
                         {
@@ -1005,16 +1004,17 @@ namespace JaldaRel.Log
         {
             Redemption.RDOFolder Outbox = null;
             Redemption.RDOMail ft_Email = null;
+            // Guards against a nested report, e.g. when logging inside this method starts another
+            // report. It returns before the try, so the finally below leaves the report in progress
+            // and its session alone.
+            if (inReport)
+            {
+                return;
+            }
             try
             {
                 try
                 {
-                    // Guards against a nested report, e.g. when logging inside this method starts
-                    // another report.
-                    if (inReport)
-                    {
-                        return;
-                    }
                     inReport = true;
                     //replaces '\n' to the corresponding escape sequence.
                     body = body.Replace("\\n", "\n");
