@@ -150,8 +150,8 @@ namespace JaldaRel.StoreProvider
                     if (Network.IsUNCPath(ref temp)) continue;
                 }
                 var v = Path.GetExtension(file).TrimStart('.');
-                // Compared case-insensitively with the enum member's name, without the leading
-                // dot.
+                // The extension without its leading dot is compared case-insensitively with the
+                // file type's value, "ost".
                 if (string.Compare(v, OutlookFileType.OLFT_OST.ToString(), true) == 0)
                 {
                     yield return file;
@@ -393,6 +393,8 @@ namespace JaldaRel.StoreProvider
                 SyncErrors.Failed++;
                 FTLog.Error(string.Format(LogTexts.Errors_StoreHlp9, srcStorePath));
 
+                if (session1.LoggedOn) session1.Logoff();
+                FTComObjects.ReleaseComObject(session1);
                 return null;
             }
 
@@ -486,6 +488,12 @@ namespace JaldaRel.StoreProvider
                 SyncErrors.Failed++;
                 FTLog.Error(string.Format(LogTexts.Errors_StoreHlp9, destStorePath));
 
+                // Nothing is paired, so both sessions are logged off and released here.
+                if (session1.LoggedOn) session1.Logoff();
+                if (session2.LoggedOn) session2.Logoff();
+                FTComObjects.ReleaseComObject(rdoStore1);
+                FTComObjects.ReleaseComObject(session1);
+                FTComObjects.ReleaseComObject(session2);
                 return null;
 
             }

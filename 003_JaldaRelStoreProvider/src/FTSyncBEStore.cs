@@ -95,12 +95,18 @@ namespace JaldaRel.StoreProvider
         {
             try
             {
-                // Both log-offs share one try block, so an exception from the left log-off skips
-                // the right log-off and is swallowed.
+                // Each log-off has its own try block, so an exception from the left log-off is
+                // swallowed and the right session is still logged off.
                 if (this.LeftSession.LoggedOn)
                 {
                     this.LeftSession.Logoff();
                 }
+            }
+            catch (Exception)
+            {
+            }
+            try
+            {
                 if (this.RightSession.LoggedOn)
                 {
                     this.RightSession.Logoff();
