@@ -497,7 +497,7 @@ namespace JaldaRel.Settings
                 return false;
             if ((IPRange == null && other.IPRange != null) ||
                 (IPRange != null && other.IPRange == null))
-                return true;
+                return false;
             if (IPRange == null && other.IPRange == null)
                 return true;
 

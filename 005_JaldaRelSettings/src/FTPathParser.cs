@@ -23,8 +23,9 @@ namespace JaldaRel.Settings
 
             var resultPath = string.Empty;
             // Checked before Trim, so leading spaces stop a share prefix from being detected. For
-            // "\\server\share", a backslash is found at index 8, so the prefix is kept.
-            var pathStartsWithNetworkPath = path.StartsWith(@"\") && path.IndexOf(@"\", 2,
+            // "\\server\share", a backslash is found at index 8, so the prefix is kept; a path
+            // with one leading backslash is not a share.
+            var pathStartsWithNetworkPath = path.StartsWith(@"\\") && path.IndexOf(@"\", 2,
                 StringComparison.Ordinal) > -1;
             path = path.Trim(); // trim it to be sure that there are no spaces in the beginning or end
             // Empty pieces are dropped, so a share path's leading backslashes vanish here and are

@@ -1085,10 +1085,8 @@ namespace JaldaRel.Settings
           }
         }
 
-        // The global Settings value is never used here. Without a Profile override, the built-in
-        // value always applies.
         if (!this.Profile.OverrideCorruptPST.HasValue)
-          return (bool)DefaultsManager.GetValue("OverrideCorruptPST");
+          return this.Settings.OverrideCorruptPST.Value;
 
         if (this.DefaultValue)
           return (bool)DefaultsManager.GetValue("OverrideCorruptPST");

@@ -21,12 +21,12 @@ namespace JaldaRel.Settings
             {
                 foreach (string folder in _settings.SourcePathIgnoreFolder.FolderPaths)
                 {
-                    if (!currentIgnored.Contains(folder))
+                    if (!currentIgnored.Contains(folder) && !currentIgnored.Contains(folder + "\\"))
                     {
                         var folderString = folder;
                         // New entries are stored with a trailing backslash, so "C:\\Backup"
-                        // becomes "C:\\Backup\\". The Contains check runs on the raw value before
-                        // the backslash is added.
+                        // becomes "C:\\Backup\\". The check above looks for both forms, so a
+                        // repeated call adds nothing.
                         if (!folder.EndsWith("\\"))
                         {
                             folderString = folder + "\\";

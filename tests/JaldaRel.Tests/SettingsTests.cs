@@ -141,7 +141,7 @@ namespace JaldaRel.Tests
         [Fact]
         public void ProfilesTakeTheirOwnValueThenTheGlobalOneThenTheDefault()
         {
-            WriteSettings("<Settings><CreatePST>false</CreatePST><FailuresLimit>7</FailuresLimit><Profiles>" +
+            WriteSettings("<Settings><CreatePST>false</CreatePST><FailuresLimit>7</FailuresLimit><OverrideCorruptPST>true</OverrideCorruptPST><Profiles>" +
                           "<Profile><Name>Work</Name><CreatePST>true</CreatePST></Profile>" +
                           "<Profile><Name>Work</Name></Profile><Profile><Name>Home:1</Name></Profile></Profiles></Settings>");
             var settings = new FTSettings(product);
@@ -152,6 +152,7 @@ namespace JaldaRel.Tests
             Assert.True(work.CreatePST);
             Assert.False(second.CreatePST);
             Assert.Equal(7, second.FailuresLimit);
+            Assert.True(second.OverrideCorruptPST);
             Assert.Equal(3, new FTProfile(new SafePSTMonitor.Common.SpbClient.Data.Settings(), false, "Bare").FailuresLimit);
             Assert.True(work.Equals(new FTProfile(settings.GetSettings, false, "WORK")));
 
@@ -234,6 +235,8 @@ namespace JaldaRel.Tests
             Assert.Equal(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + @"\", FTPathParser.ParsePath("appdata"));
             Assert.StartsWith(@"\\server", FTPathParser.ParsePath(@"\\server\share"));
             Assert.Null(FTPathParser.ParsePath(null));
+            Assert.StartsWith(@"mail\", FTPathParser.ParsePath(@"\mail\box"));
+            Assert.Equal(@"\", FTPathParser.ParsePath(@"\"));
             Assert.Equal("/plain/path", FTSettings.ParsePath("/plain/path"));
 
             Assert.Equal(FolderClass.Calendar, SettingsConverter.ConvertToFolderClass("Calendar"));
