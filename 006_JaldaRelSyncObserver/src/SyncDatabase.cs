@@ -71,8 +71,8 @@ namespace JaldaRel.SyncObserver
             bool Synced = false;
             try
             {
-                // This connection is never disposed, so it stays open until it is collected.
-                var sqlConnection = GetSqlConnection();
+                // Each method disposes its connection when it returns, closing the file.
+                using var sqlConnection = GetSqlConnection();
                 if (sqlConnection.State == System.Data.ConnectionState.Closed)
                 {
                     sqlConnection.Open();
@@ -115,7 +115,7 @@ namespace JaldaRel.SyncObserver
             Dictionary<string, bool> allSyncData = new Dictionary<string, bool>();
             try
             {
-                var sqlConnection = GetSqlConnection();
+                using var sqlConnection = GetSqlConnection();
                 if (sqlConnection.State == System.Data.ConnectionState.Closed)
                 {
                     sqlConnection.Open();
@@ -163,7 +163,7 @@ namespace JaldaRel.SyncObserver
         {
             try
             {
-                var sqlConnection = GetSqlConnection();
+                using var sqlConnection = GetSqlConnection();
                 if (sqlConnection.State == System.Data.ConnectionState.Closed)
                 {
                     sqlConnection.Open();
@@ -191,8 +191,8 @@ namespace JaldaRel.SyncObserver
 
         /// <summary>
         /// A false isSynced inserts a row, and a true one deletes it. No insert ever stores true,
-        /// so IsLastSyncCompleted reads false for every stored row. Calling this twice with false
-        /// therefore inserts a duplicate row.
+        /// so IsLastSyncCompleted reads false for every stored row; the insert therefore first
+        /// deletes any row the item has, and calling this twice with false keeps one row.
         /// </summary>
         public void UpdateLastSyncData(string entryId, bool isSynced)
         {
@@ -201,7 +201,7 @@ namespace JaldaRel.SyncObserver
                 // This lookup opens its own connection before the transaction below begins.
                 bool Synced = IsLastSyncCompleted(entryId);
 
-                var sqlConnection = GetSqlConnection();
+                using var sqlConnection = GetSqlConnection();
                 if (sqlConnection.State == System.Data.ConnectionState.Closed)
                 {
                     sqlConnection.Open();
@@ -213,6 +213,10 @@ namespace JaldaRel.SyncObserver
                     {
                         if (!Synced && !isSynced)
                         {
+                            cmd.CommandText = @"DELETE FROM syncToExchange WHERE entryID = @entryId";
+                            cmd.Parameters.AddWithValue("@entryId", entryId);
+                            cmd.ExecuteNonQuery();
+                            cmd.Parameters.Clear();
                             cmd.CommandText = @"INSERT INTO syncToExchange (entryID, isSynced) VALUES (@entryId, @isSynced)";
                         }
                         else if (!Synced & isSynced)
@@ -269,7 +273,7 @@ namespace JaldaRel.SyncObserver
                     }
                 }
 
-                var sqlConnection = GetSqlConnection();
+                using var sqlConnection = GetSqlConnection();
                 if (sqlConnection.State == System.Data.ConnectionState.Closed)
                 {
                     sqlConnection.Open();
@@ -314,7 +318,7 @@ namespace JaldaRel.SyncObserver
             DiscoveryFileStats fileStats = default(DiscoveryFileStats);
             try
             {
-                var sqlConnection = GetSqlConnection();
+                using var sqlConnection = GetSqlConnection();
                 if (sqlConnection.State == System.Data.ConnectionState.Closed)
                 {
                     sqlConnection.Open();
@@ -376,10 +380,10 @@ namespace JaldaRel.SyncObserver
                         }
                         catch (Exception)
                         {
-                            // The rollback swallows the error, so the outer catch and its
-                            // DataBaseException are reached only when opening the connection or
-                            // starting the transaction fails.
+                            // After the rollback the error goes on to the outer catch, which logs
+                            // it and throws DataBaseException.
                             transaction.Rollback();
+                            throw;
                         }
                     }
                 }

@@ -106,9 +106,11 @@ namespace JaldaRel.SyncObserver
 
             RDOFolder currentFolder = null;
             var currentSyncedItems = new List<string>();
-            try
+            while (syncedParentFolders.Any())
             {
-                while (syncedParentFolders.Any())
+                // Each folder has its own try, so a folder the server cannot open yet is reported
+                // and the folders after it are still checked.
+                try
                 {
                     var currentId = syncedParentFolders.Dequeue();
                     // ONLINE_MODE opens the folder from the server rather than the local copy.
@@ -125,13 +127,16 @@ namespace JaldaRel.SyncObserver
                         dataBase.RemoveFromDatabase(currentItemId);
                         syncItems.Remove(currentItemId);
                     }
-
-                    FTComObjects.ReleaseComObject(currentFolder);
                 }
-            }
-            catch (Exception ex)
-            {
-                sendMessageAction?.Invoke(ex.Message);
+                catch (Exception ex)
+                {
+                    sendMessageAction?.Invoke(ex.Message);
+                }
+                finally
+                {
+                    FTComObjects.ReleaseComObject(currentFolder);
+                    currentFolder = null;
+                }
             }
 
             return currentSyncedItems;
@@ -157,9 +162,11 @@ namespace JaldaRel.SyncObserver
         private void MatchItemIdsToFolderIds()
         {
             var syncKeys = syncItems.Select(x => x.Key).ToList();
-            try
+            foreach (var entryId in syncKeys)
             {
-                foreach (var entryId in syncKeys)
+                // Each item has its own try, so an item the store cannot open is reported and the
+                // items after it are still matched.
+                try
                 {
                     // Skips items whose folder was already set while scanning a sibling's folder.
                     if (string.IsNullOrEmpty(syncItems[entryId]))
@@ -178,10 +185,10 @@ namespace JaldaRel.SyncObserver
                         FTComObjects.ReleaseComObject(itemFolder);
                     }
                 }
-            }
-            catch (Exception ex)
-            {
-                sendMessageAction?.Invoke(ex.Message);
+                catch (Exception ex)
+                {
+                    sendMessageAction?.Invoke(ex.Message);
+                }
             }
         }
 
@@ -193,10 +200,12 @@ namespace JaldaRel.SyncObserver
             var itemIds = new List<string>();
             var rowCount = table.RowCount;
             // GetRows can return fewer rows than asked, so the loop keeps going until the full row
-            // count has been read.
+            // count has been read, or a fetch returns no rows because items went in the meantime.
             while (rowCount > 0)
             {
                 var rows = table.GetRows(rowCount) as object[];
+                if (rows == null || rows.Length == 0)
+                    break;
                 rowCount -= rows.Count();
                 itemIds.AddRange(rows.Select(x => mapiUtils.HrArrayToString((x as Array).GetValue(0))));
             }

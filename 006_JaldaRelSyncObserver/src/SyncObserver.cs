@@ -89,87 +89,87 @@ namespace JaldaRel.SyncObserver
 
         private bool IsItemsStillSyncing()
         {
-            if (syncItems == null || syncItems.Count < 1)
+            while (true)
             {
-                return false;
-            }
-
-            RDOMail onlineItem = null;
-            RDOMail offlineItem = null;
-            bool needToSync = true;
-            // Items are handled round-robin; a failed online lookup puts the item back at the
-            // tail.
-            KeyValuePair<string, bool> item = syncItems.Dequeue();
-            try
-            {
-                onlineItem = storeForSync.GetMessageFromID(item.Key);
-                if (onlineItem != null)
+                if (syncItems == null || syncItems.Count < 1)
                 {
-                    try
+                    return false;
+                }
+
+                RDOMail onlineItem = null;
+                RDOMail offlineItem = null;
+                bool needToSync = true;
+                // Items are handled round-robin; a failed online lookup puts the item back at the
+                // tail.
+                KeyValuePair<string, bool> item = syncItems.Dequeue();
+                try
+                {
+                    onlineItem = storeForSync.GetMessageFromID(item.Key);
+                    if (onlineItem != null)
                     {
-                        offlineItem = storeForSync.GetMessageFromID(item.Key, ONLINE_MODE);
-                    }
-                    catch
-                    {
-                        // The counter is checked before it is incremented, so the stop comes one
-                        // failure after the limit of timeout minutes times 6.
-                        if (noResponseCounter >= MAX_NO_RESPONSE_TIME * 6)
+                        try
                         {
-                            noResponseStopOperation = true;
+                            offlineItem = storeForSync.GetMessageFromID(item.Key, ONLINE_MODE);
+                        }
+                        catch
+                        {
+                            // The counter is checked before it is incremented, so the stop comes one
+                            // failure after the limit of timeout minutes times 6.
+                            if (noResponseCounter >= MAX_NO_RESPONSE_TIME * 6)
+                            {
+                                noResponseStopOperation = true;
+                            }
+
+                            noResponseCounter++;
+                            sendMessageAction.Invoke("No response from server so far... Waiting...");
+                            syncItems.Enqueue(item);
                         }
 
-                        noResponseCounter++;
-                        sendMessageAction.Invoke("No response from server so far... Waiting...");
-                        syncItems.Enqueue(item);
+                        // When the online lookup threw, offlineItem is null, so the item stays
+                        // pending.
+                        needToSync = onlineItem == null || offlineItem == null;
                     }
-
-                    // When the online lookup threw, offlineItem is null, so the item stays
-                    // pending.
-                    needToSync = onlineItem == null || offlineItem == null;
+                    else
+                    {
+                        // An item the store cannot open at all is treated as done and removed from
+                        // tracking.
+                        needToSync = false;
+                    }
                 }
-                else
+                catch
                 {
-                    // An item the store cannot open at all is treated as done and removed from
-                    // tracking.
                     needToSync = false;
                 }
-            }
-            catch
-            {
-                needToSync = false;
-            }
-            finally
-            {
-                if (!needToSync)
+                finally
                 {
-                    noResponseCounter = 0;
-                    sendMessageAction.Invoke("Already synced: " + (++SyncedCount));
-                    sendMessageAction.Invoke((Math.Round((SyncedCount / (TotalCount / 100.0)))) + " % completed...");
-                    dataBase.RemoveFromDatabase(item.Key);
+                    if (!needToSync)
+                    {
+                        noResponseCounter = 0;
+                        sendMessageAction.Invoke("Already synced: " + (++SyncedCount));
+                        sendMessageAction.Invoke((Math.Round((SyncedCount / (TotalCount / 100.0)))) + " % completed...");
+                        dataBase.RemoveFromDatabase(item.Key);
+                    }
+
+                    if (onlineItem != null)
+                    {
+                        FTComObjects.ReleaseComObject(onlineItem);
+                    }
+
+                    if (offlineItem != null)
+                    {
+                        FTComObjects.ReleaseComObject(offlineItem);
+                    }
                 }
 
-                if (onlineItem != null)
+                // Every success moves straight on to the next item, so one call can drain the whole
+                // queue; the loop does so without a nested call for each item.
+                if (!needToSync && syncItems?.Count > 0)
                 {
-                    FTComObjects.ReleaseComObject(onlineItem);
+                    continue;
                 }
 
-                if (offlineItem != null)
-                {
-                    FTComObjects.ReleaseComObject(offlineItem);
-                }
+                return needToSync;
             }
-
-            if (!needToSync)
-            {
-                if (syncItems?.Count > 0)
-                {
-                    // Every success moves straight on to the next item, so one call can drain the
-                    // whole queue.
-                    needToSync = IsItemsStillSyncing();
-                }
-            }
-
-            return needToSync;
         }
     }
 }

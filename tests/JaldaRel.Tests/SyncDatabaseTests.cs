@@ -1,4 +1,6 @@
 using System;
+using System.Collections.Generic;
+using System.Data.SQLite;
 using System.IO;
 using JaldaRel.SyncObserver;
 using Xunit;
@@ -20,6 +22,11 @@ namespace JaldaRel.Tests
             db.UpdateLastSyncData("AB03", false);
             db.UpdateLastSyncData("AB01", false);
             db.UpdateLastSyncData("AB04", false);
+            using (var connection = db.GetSqlConnection())
+            {
+                connection.Open();
+                Assert.Equal(4L, new SQLiteCommand("SELECT COUNT(*) FROM syncToExchange", connection).ExecuteScalar());
+            }
             Assert.Equal(4, db.GetAllSyncData().Count);
             Assert.Equal(4, db.GetAllSyncData(true).Count);
             Assert.False(db.IsLastSyncCompleted("AB01"));
@@ -51,6 +58,38 @@ namespace JaldaRel.Tests
             Assert.Equal(20, stats.FileSizeInMB);
             Assert.Equal("bob", stats.AccountName);
             Assert.False(stats.IsConnectedToOutlook);
+        }
+
+        [Fact]
+        public void EveryCallClosesTheConnectionItOpens()
+        {
+            var folder = TestPaths.NewFolder();
+            var open = new HashSet<SQLiteConnection>();
+            SQLiteConnectionEventHandler track = (sender, e) =>
+            {
+                var connection = (SQLiteConnection)sender;
+                lock (open)
+                {
+                    if (e.EventType == SQLiteConnectionEventType.Opened && connection.FileName.StartsWith(folder))
+                        open.Add(connection);
+                    else if (e.EventType == SQLiteConnectionEventType.Closed)
+                        open.Remove(connection);
+                }
+            };
+            SQLiteConnection.Changed += track;
+            try
+            {
+                var db = new SyncDatabase(Path.Combine(folder, "open.db"));
+                db.UpdateLastSyncData("AB01", false);
+                db.GetAllSyncData();
+                db.RemoveFromDatabase("AB01");
+                db.UpdateDiscoveredFileStats(new DiscoveryFileStats { FilePath = "/mail/a.pst", AccountName = "ann", Id = "id-1" });
+                Assert.Empty(open);
+            }
+            finally
+            {
+                SQLiteConnection.Changed -= track;
+            }
         }
 
         [Fact]

@@ -96,8 +96,14 @@ namespace JaldaRel.Tests
             Assert.True(await CompletesOnceTheServerHasThem(() => observer.IsSyncCompleted()));
             Assert.Empty(new SyncDatabase(Path.Combine(folder, "folders.db")).GetAllSyncData());
 
-            var cancelled = new SyncFolderObserver(new List<string> { "00FF" }, box, new MAPIUtils(), Path.Combine(folder, "unknown.db"), Log, 1) { CancelSync = () => true };
+            // An item the store cannot open and a folder the server does not have yet hold back
+            // only their own items: the others are matched and checked in the same pass.
+            var later = box.IPMRootFolder.Folders.Add("Later").Items.Add();
+            later.Save();
+            var pending = new List<string> { "00FF", later.EntryID }.Concat(ids).ToList();
+            var cancelled = new SyncFolderObserver(pending, box, new MAPIUtils(), Path.Combine(folder, "unknown.db"), Log, 1) { CancelSync = () => true };
             Assert.False(cancelled.IsSyncCompleted());
+            Assert.Equal(new[] { "00FF", later.EntryID }, new SyncDatabase(Path.Combine(folder, "unknown.db")).GetAllSyncData().Keys);
         }
     }
 }
