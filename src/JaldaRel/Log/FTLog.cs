@@ -698,8 +698,6 @@ namespace JaldaRel.Log
                 if (System.Diagnostics.Trace.Listeners[ListenerNames.ServerListener + profileName] == null)
                 { ConfigureServerListener(serverPath, appName, profileName, TruncateLogsWhenExceed, TruncateLogsTo); }
 
-                TraceListener ServerTraceListener = System.Diagnostics.Trace.Listeners[ListenerNames.ServerListener + profileName];
-
                 try
                 {
                     System.Diagnostics.TraceListener serverLog = System.Diagnostics.Trace.Listeners[ListenerNames.ServerListener + profileName];

@@ -40,10 +40,10 @@ namespace JaldaRel.Helpers
                 // as absent.
                 int idx = errMsg.LastIndexOf("ulContext");
 
-                string strException=string.Empty;
+                string contextPart=string.Empty;
                 if (idx > 0)
                 {
-                    strException = errMsg.Substring(idx);
+                    contextPart = errMsg.Substring(idx);
                 }
                 else
                 {
@@ -51,12 +51,12 @@ namespace JaldaRel.Helpers
                     return;
                 }
 
-                string[] aryExpMsg;
-                if (!string.IsNullOrEmpty(strException))
+                string[] words;
+                if (!string.IsNullOrEmpty(contextPart))
                 {
                     // Splits on single spaces, so the code must be the word right after the
                     // marker, e.g. "ulContext 805700609" gives 805700609.
-                    aryExpMsg = strException.Split(' ');
+                    words = contextPart.Split(' ');
                 }
                 else
                 {
@@ -64,11 +64,11 @@ namespace JaldaRel.Helpers
                     return;
                 }
 
-                int iExpMsg = 0;
-                if(aryExpMsg.Length>1)
+                int contextCode = 0;
+                if(words.Length>1)
                 {
                     // A non-numeric word, or no word after the marker, means not protected.
-                    if(!int.TryParse(aryExpMsg[1], out iExpMsg))
+                    if(!int.TryParse(words[1], out contextCode))
                     {
                         isPasswordProtected = false;
                         return;
@@ -82,8 +82,8 @@ namespace JaldaRel.Helpers
 
                 // Only these two context codes mark a password protected file; any other value,
                 // zero or negative, means not protected.
-                List<int> iPSTPWDPeotectedExceptions = new List<int>() { 805700609, 805700610 };
-                if (iExpMsg > 0 && iPSTPWDPeotectedExceptions.Contains(iExpMsg))
+                List<int> passwordProtectedCodes = new List<int>() { 805700609, 805700610 };
+                if (contextCode > 0 && passwordProtectedCodes.Contains(contextCode))
                 {
                     isPasswordProtected = true;
                     return;

@@ -57,12 +57,12 @@ namespace JaldaRel.Log
                         return;
                     }
 
-                    int protectedSendLockCode;
+                    int contextCode;
                     if (parameters.Length > 1)
                     {
                         // The second space-separated token must be an integer, e.g. "ulContext:
                         // 805700609" gives 805700609.
-                        if (!int.TryParse(parameters[1], out protectedSendLockCode)) { PasswordProtected = false; return; }
+                        if (!int.TryParse(parameters[1], out contextCode)) { PasswordProtected = false; return; }
                     }
                     else
                     {
@@ -72,11 +72,11 @@ namespace JaldaRel.Log
 
                     // Only these two context codes set PasswordProtected; any other code, or none,
                     // leaves it false.
-                    List<int> protectedLockCodes = new List<int>() { 805700609, 805700610 };
+                    List<int> passwordProtectedCodes = new List<int>() { 805700609, 805700610 };
 
-                    if (protectedSendLockCode > 0)
+                    if (contextCode > 0)
                     {
-                        if (protectedLockCodes.Contains(protectedSendLockCode))
+                        if (passwordProtectedCodes.Contains(contextCode))
                         {
                             PasswordProtected = true;
                             return;
