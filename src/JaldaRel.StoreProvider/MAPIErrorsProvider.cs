@@ -33,32 +33,32 @@ namespace JaldaRel.StoreProvider
                 return mapiErrNumber;
             }
             var index = errorMessage.LastIndexOf("ulContext");
-            string ulCorrectPart;
+            string contextPart;
             // As with "Error:", "ulContext" at the very start of the message is ignored.
             if (index > 0)
             {
                 // substring the ulContext
-                ulCorrectPart = errorMessage.Substring(index);
+                contextPart = errorMessage.Substring(index);
             }
             else
             {
                 return mapiErrNumber;
             }
-            string[] nearNumberText;
-            if (!string.IsNullOrEmpty(ulCorrectPart))
+            string[] words;
+            if (!string.IsNullOrEmpty(contextPart))
             {
                 // split the ulContext 805014132. We get [0] = ulContext, [1] = 805014132.
-                nearNumberText = ulCorrectPart.Split(' ');
+                words = contextPart.Split(' ');
             }
             else
             {
                 return mapiErrNumber;
             }
 
-            if (nearNumberText.Length > 1)
+            if (words.Length > 1)
             {
                 // parse error code number
-                int.TryParse(nearNumberText[1], out mapiErrNumber);
+                int.TryParse(words[1], out mapiErrNumber);
                 return mapiErrNumber;
             }
             return mapiErrNumber;

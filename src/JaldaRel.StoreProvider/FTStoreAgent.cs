@@ -146,13 +146,13 @@ namespace JaldaRel.StoreProvider
 
                 if (excludeNetworkStores)
                 {
-                    var temp = Path.GetDirectoryName(file);
-                    if (Network.IsUNCPath(ref temp)) continue;
+                    var folder = Path.GetDirectoryName(file);
+                    if (Network.IsUNCPath(ref folder)) continue;
                 }
-                var v = Path.GetExtension(file).TrimStart('.');
+                var extension = Path.GetExtension(file).TrimStart('.');
                 // The extension without its leading dot is compared case-insensitively with the
                 // file type's value, "ost".
-                if (string.Compare(v, OutlookFileType.OLFT_OST.ToString(), true) == 0)
+                if (string.Compare(extension, OutlookFileType.OLFT_OST, true) == 0)
                 {
                     yield return file;
                 }
@@ -175,24 +175,24 @@ namespace JaldaRel.StoreProvider
                 #region exclude
                 if(excludeNetworkStores)
                 {
-                    var temp = Path.GetDirectoryName(filePath);
-                    if (Network.IsUNCPath(ref temp)) continue;
+                    var folder = Path.GetDirectoryName(filePath);
+                    if (Network.IsUNCPath(ref folder)) continue;
 
                 }
                 #endregion
 
                 SyncErrors.FoundFiles++;
-                var est = GetBEStore(filePath, rightRootPath, CreatePST, filterPstList, ref alreadyProcessed, leftRootPath);
-                if (est == null) continue;
-                alreadyProcessed.Add(est.SRCGuid);
-                yield return est;
+                var beStore = GetBEStore(filePath, rightRootPath, CreatePST, filterPstList, ref alreadyProcessed, leftRootPath);
+                if (beStore == null) continue;
+                alreadyProcessed.Add(beStore.SRCGuid);
+                yield return beStore;
             }
         }
 
         private FTSyncBEStore GetBEStore(string srcStorePath, string rightRootPath, bool createPST, StringCollection filterPstList, ref List<Guid> alreadyProcessed, string leftRootPath = "")
         {
-            FTSyncBEStore gtnr;
-            string nerr = null;
+            FTSyncBEStore beStore;
+            string error = null;
             bool filterstatus = false;
             // A filter list that is empty or holds "*" means every store is backed up. Otherwise
             // only paths listed exactly, case included, pass.
@@ -203,7 +203,7 @@ namespace JaldaRel.StoreProvider
             FTLog.Debug(string.Format("Logging to store from source path: Store Path={0} Filters={1} ", srcStorePath, filterstatus));
             if (string.IsNullOrEmpty(srcStorePath))
             {
-                FTLog.Debug(string.Format("Left Store Path is empty: skipping."));
+                FTLog.Debug("Left Store Path is empty: skipping.");
                 return null;
             }
 
@@ -225,16 +225,16 @@ namespace JaldaRel.StoreProvider
             if (FilterManager.Filters[srcStorePath] != null) folders = FilterManager.Filters[srcStorePath].Folders;
             else folders = new List<Folder>();
 
-            // NFT is true only when all filters are off and this store has no folder filter. Only
+            // noFilters is true only when all filters are off and this store has no folder filter. Only
             // then may the backup be made by a whole-file copy.
-            bool NFT = AllFiltersOff && folders.Count == 0;
+            bool noFilters = AllFiltersOff && folders.Count == 0;
             // The database hash and the file-time hash are both taken before the file times are
             // locked and before any session opens the store. They are compared further down to
             // decide if the store changed.
-            var StoreHash = FTDbProvider.GetStoreHash(srcStorePath);
-            var filehash = FileTimeUtils.GetFileTimeHash(srcStorePath);
+            var storeHash = FTDbProvider.GetStoreHash(srcStorePath);
+            var fileHash = FileTimeUtils.GetFileTimeHash(srcStorePath);
             FileTimeUtils.LockFileTimes(srcStorePath);
-            bool ispst2 = false;
+            bool storeCopied = false;
 
             #region search for store file
 
@@ -249,7 +249,7 @@ namespace JaldaRel.StoreProvider
                 try
                 {
                     rdoStore = FTOutlookProvider.LogonPSTStore(ref session, srcStorePath, TxStoreKind.skPstUnicode,
-                                                                    null, ref nerr, savePassword, true, false, skipPassworded);
+                                                                    null, ref error, savePassword, true, false, skipPassworded);
                 }
                 catch (Exception)
                 {
@@ -276,7 +276,7 @@ namespace JaldaRel.StoreProvider
                 GC.WaitForPendingFinalizers();
             }
 
-            var MetaData = StoreMetaUtils.GetMetaDataForFile(srcStorePath, MetaDataLocation.MetaFile);
+            var sideFileMetaData = StoreMetaUtils.GetMetaDataForFile(srcStorePath, MetaDataLocation.MetaFile);
             // Pairing is tried in order: metadata read from the store, then the side file next to
             // it, then the GUID kept in the database. If none of them is found, the store gets a
             // new GUID and no destination.
@@ -293,17 +293,17 @@ namespace JaldaRel.StoreProvider
 
                 destMetaData = null;
             }
-            else if (sourceMetaData == null && MetaData != null)
+            else if (sourceMetaData == null && sideFileMetaData != null)
             {
                 // The side file points at a source that is already paired, so this file is
                 // skipped.
-                if (alreadyProcessed.Contains(MetaData.SrcGUID) == true)
+                if (alreadyProcessed.Contains(sideFileMetaData.SrcGUID) == true)
                 {
                     return null;
                 }
 
-                destMetaData = StoreMetaUtils.FindDestinationStoreFile(ref MetaData, rightRootPath, srcStorePath);
-                sourceMetaData = MetaData;
+                destMetaData = StoreMetaUtils.FindDestinationStoreFile(ref sideFileMetaData, rightRootPath, srcStorePath);
+                sourceMetaData = sideFileMetaData;
             }
             else
             {
@@ -331,10 +331,10 @@ namespace JaldaRel.StoreProvider
                 // still exists. The store is then returned with NothingChanged set and no session
                 // opened, so the caller must not use its store or session members.
                 if (
-                    !string.IsNullOrEmpty(StoreHash) &&
+                    !string.IsNullOrEmpty(storeHash) &&
                     File.Exists(destStorePath) &&
-                    !string.IsNullOrEmpty(filehash) && 
-                    (StoreHash.Equals(filehash)) && alreadyProcessed.Contains(sourceMetaData.GUID) == false)
+                    !string.IsNullOrEmpty(fileHash) && 
+                    (storeHash.Equals(fileHash)) && alreadyProcessed.Contains(sourceMetaData.GUID) == false)
                 {
                     FTLog.Debug("Store has not changed. Creating BEStore and adding to collection.");
                     return new FTSyncBEStore(null, null, null, null, srcStorePath, null, sourceMetaData.GUID, destMetaData.GUID, false)
@@ -351,10 +351,10 @@ namespace JaldaRel.StoreProvider
                 string extension = Path.GetExtension(srcStorePath);
                 // A PST gets a direct file copy as its new backup only if it is not in any
                 // profile, has no backup file yet, has no pairing in the database, passes the file
-                // filter and has no folder filters. A successful copy sets ispst2.
+                // filter and has no folder filters. A successful copy sets storeCopied.
                 if (extension != null && extension.ToLower().Equals(".pst") && !exists && !File.Exists(destStorePath))
                 {
-                    if ((!filterstatus || filterPstList.Contains(srcStorePath)) && NFT)
+                    if ((!filterstatus || filterPstList.Contains(srcStorePath)) && noFilters)
                     {
                         {
                             Guid guid = FTDbProvider.GetStoreGUID(srcStorePath);
@@ -362,7 +362,7 @@ namespace JaldaRel.StoreProvider
                             {
                                 if (PSTStoreFile.PSTStoreCopy(srcStorePath, destStorePath))
                                 {
-                                    ispst2 = true;
+                                    storeCopied = true;
                                 }
                             }
                         }
@@ -372,60 +372,60 @@ namespace JaldaRel.StoreProvider
                 //We create metadata for destination store
                 destMetaData = StoreMetaUtils.GenerateDestMetaData(ref sourceMetaData);
             }
-            RDOSession session1 = new RDOSessionClass();
-            RDOStore rdoStore1 = null;
+            RDOSession srcSession = new RDOSessionClass();
+            RDOStore srcStore = null;
             // first try PST store
             try
             {
-                rdoStore1 = FTOutlookProvider.LogonPSTStore(ref session1, srcStorePath, TxStoreKind.skPstUnicode,
-                                                            null, ref nerr, savePassword, true, false, skipPassworded);
+                srcStore = FTOutlookProvider.LogonPSTStore(ref srcSession, srcStorePath, TxStoreKind.skPstUnicode,
+                                                            null, ref error, savePassword, true, false, skipPassworded);
             }
             catch (Exception)
             {
             }
 
             // if not found, then try a exchange
-            if (rdoStore1 == null)
-                rdoStore1 = FTOutlookProvider.GetExchangeStore(ref session1, srcStorePath);
+            if (srcStore == null)
+                srcStore = FTOutlookProvider.GetExchangeStore(ref srcSession, srcStorePath);
 
-            if (rdoStore1 == null)
+            if (srcStore == null)
             {
                 SyncErrors.Failed++;
                 FTLog.Error(string.Format(LogTexts.Errors_StoreHlp9, srcStorePath));
 
-                if (session1.LoggedOn) session1.Logoff();
-                FTComObjects.ReleaseComObject(session1);
+                if (srcSession.LoggedOn) srcSession.Logoff();
+                FTComObjects.ReleaseComObject(srcSession);
                 return null;
             }
 
             #region try logon to destination store
-            RDOStore rdoStore2 = null;
-            RDOSession session2 = new RDOSessionClass();
+            RDOStore destStore = null;
+            RDOSession destSession = new RDOSessionClass();
             if (File.Exists(destStorePath))
             {
                 // A copied backup is added to the source's session, and both stores then share
-                // session1. The session2 created above is replaced in this case.
-                if (ispst2)
+                // srcSession. The destSession created above is replaced in this case.
+                if (storeCopied)
                 {
-                    rdoStore2 = FTOutlookProvider.AddPSTStoreToSession(ref session1, destStorePath, TxStoreKind.skPstUnicode, rdoStore1.Name, ref nerr, savePassword, false, false, false);
-                    session2 = session1;
+                    destStore = FTOutlookProvider.AddPSTStoreToSession(ref srcSession, destStorePath, TxStoreKind.skPstUnicode, srcStore.Name, ref error, savePassword, false, false, false);
+                    destSession = srcSession;
 
 
                 }
                 else
                 {
-                    rdoStore2 = FTOutlookProvider.LogonPSTStore(ref session2, destStorePath, TxStoreKind.skPstUnicode,
-                                                             rdoStore1.Name, ref nerr, savePassword, false, false, false);
+                    destStore = FTOutlookProvider.LogonPSTStore(ref destSession, destStorePath, TxStoreKind.skPstUnicode,
+                                                             srcStore.Name, ref error, savePassword, false, false, false);
 
                 }
                 FTLog.Information(string.Format(LogTexts.Errors_StoragesPaired, srcStorePath, destStorePath));
             }
             else if (createPST)
             {
-                if (ispst2)
+                if (storeCopied)
                 {
-                    rdoStore2 = FTOutlookProvider.AddPSTStoreToSession(ref session1, destStorePath, TxStoreKind.skPstUnicode, rdoStore1.Name, ref nerr, savePassword, false, false, false);
-                    session2 = session1;
+                    destStore = FTOutlookProvider.AddPSTStoreToSession(ref srcSession, destStorePath, TxStoreKind.skPstUnicode, srcStore.Name, ref error, savePassword, false, false, false);
+                    destSession = srcSession;
 
 
                 }
@@ -433,9 +433,9 @@ namespace JaldaRel.StoreProvider
                 {
                     // The backup file does not exist yet at this point. A non-null store here
                     // counts as a new backup.
-                    rdoStore2 = FTOutlookProvider.LogonPSTStore(ref session2, destStorePath, TxStoreKind.skPstUnicode,
-                                                             rdoStore1.Name, ref nerr, savePassword, false, false, false);
-                } if (rdoStore2 != null)
+                    destStore = FTOutlookProvider.LogonPSTStore(ref destSession, destStorePath, TxStoreKind.skPstUnicode,
+                                                             srcStore.Name, ref error, savePassword, false, false, false);
+                } if (destStore != null)
                 {
                     SyncErrors.NewFiles++;
                     // The store is treated as new from here, so any pairing data the database
@@ -453,16 +453,16 @@ namespace JaldaRel.StoreProvider
 
             #region set UID for store file
 
-            if (rdoStore2 != null)
+            if (destStore != null)
             {
                 // The entry IDs and paths of both stores are written into both metadata objects. A
                 // failure to save either one is only logged, so pairing may fall back to the
                 // database on the next run.
-                StoreMetaUtils.SetStoreIDAndPath(ref sourceMetaData, ref destMetaData, rdoStore1.EntryID, srcStorePath,
-                                           rdoStore2.EntryID, destStorePath);
+                StoreMetaUtils.SetStoreIDAndPath(ref sourceMetaData, ref destMetaData, srcStore.EntryID, srcStorePath,
+                                           destStore.EntryID, destStorePath);
                 try
                 {
-                    StoreMetaUtils.SetMetaDataForStore(rdoStore1, sourceMetaData);
+                    StoreMetaUtils.SetMetaDataForStore(srcStore, sourceMetaData);
                 }
                 catch (Exception ex)
                 {
@@ -476,7 +476,7 @@ namespace JaldaRel.StoreProvider
                 {
                     FTLog.Debug("Could not write metadata. " + ex.Message);
                 }
-                gtnr = new FTSyncBEStore(session1, rdoStore1, rdoStore2, session2, srcStorePath, destStorePath, sourceMetaData.GUID, destMetaData.GUID, ispst2);
+                beStore = new FTSyncBEStore(srcSession, srcStore, destStore, destSession, srcStorePath, destStorePath, sourceMetaData.GUID, destMetaData.GUID, storeCopied);
                 // Demand throws a SecurityException if the caller lacks read access to the source
                 // or read and write access to the backup. In that case no store is returned.
                 new FileIOPermission(FileIOPermissionAccess.Read, srcStorePath).Demand();
@@ -489,11 +489,11 @@ namespace JaldaRel.StoreProvider
                 FTLog.Error(string.Format(LogTexts.Errors_StoreHlp9, destStorePath));
 
                 // Nothing is paired, so both sessions are logged off and released here.
-                if (session1.LoggedOn) session1.Logoff();
-                if (session2.LoggedOn) session2.Logoff();
-                FTComObjects.ReleaseComObject(rdoStore1);
-                FTComObjects.ReleaseComObject(session1);
-                FTComObjects.ReleaseComObject(session2);
+                if (srcSession.LoggedOn) srcSession.Logoff();
+                if (destSession.LoggedOn) destSession.Logoff();
+                FTComObjects.ReleaseComObject(srcStore);
+                FTComObjects.ReleaseComObject(srcSession);
+                FTComObjects.ReleaseComObject(destSession);
                 return null;
 
             }
@@ -509,7 +509,7 @@ namespace JaldaRel.StoreProvider
             catch (Exception)
             {
             }
-            return gtnr;
+            return beStore;
         }
 
 
@@ -714,14 +714,14 @@ namespace JaldaRel.StoreProvider
                 int failedcount = 0;
                 int deletedcount = 0;
 
-                foreach (var temp in listOfStores)
+                foreach (var pair in listOfStores)
                 {
                     try
                     {
                         // The key is the source store GUID and the value its backup's GUID. A
                         // source with no recorded path is left alone.
-                        var sourcepath = FTDbProvider.GetStorePath(temp.Key);
-                        var destinationpath = FTDbProvider.GetStorePath(temp.Value);
+                        var sourcepath = FTDbProvider.GetStorePath(pair.Key);
+                        var destinationpath = FTDbProvider.GetStorePath(pair.Value);
                         if (!string.IsNullOrEmpty(sourcepath))
                         {
                             if (!StoreExists(sourcepath))
@@ -739,7 +739,7 @@ namespace JaldaRel.StoreProvider
                                 // The pairing is dropped even when the backup file could not be
                                 // deleted. A failed delete is only counted and is not retried on a
                                 // later run.
-                                FTDbProvider.RemoveStoresMetadata(temp.Key, temp.Value);
+                                FTDbProvider.RemoveStoresMetadata(pair.Key, pair.Value);
                             }
                         }
                     }

@@ -32,22 +32,22 @@ namespace JaldaRel.StoreProvider
                 }
                 // A "ulContext" at position 0 counts as absent, matching ParseErrorCode.
                 var index = errMsg.LastIndexOf("ulContext");
-                string ulCorrectPart;
+                string contextPart;
                 if (index > 0)
                 {
                     // substring the ulContext
-                    ulCorrectPart = errMsg.Substring(index);
+                    contextPart = errMsg.Substring(index);
                 }
                 else
                 {
                     this.PasswordProtected = false;
                     return;
                 }
-                string[] nearNumberText;
-                if (!string.IsNullOrEmpty(ulCorrectPart))
+                string[] words;
+                if (!string.IsNullOrEmpty(contextPart))
                 {
                     // split the ulContext 805014132. We get [0] = ulContext, [1] = 805014132.
-                    nearNumberText = ulCorrectPart.Split(' ');
+                    words = contextPart.Split(' ');
                 }
                 else
                 {
@@ -55,10 +55,10 @@ namespace JaldaRel.StoreProvider
                     return;
                 }
                 int mapiErrNumber;
-                if (nearNumberText.Length > 1)
+                if (words.Length > 1)
                 {
                     // parse error code number
-                    if (!int.TryParse(nearNumberText[1], out mapiErrNumber))
+                    if (!int.TryParse(words[1], out mapiErrNumber))
                     {
                         this.PasswordProtected = false;
                         return;
