@@ -17,48 +17,48 @@ Public Module FTOutlookProviderHelper
     ''' </summary>
     Public Function GetRdoFolderTypeFromItemType(ByVal itemType As String) As String
         Dim i As Integer
-        Dim m_entryType As String = "IPF.Note"
-        Dim m_itemType As String
+        Dim entryType As String = "IPF.Note"
+        Dim lowerEntryType As String
 
         ' The search starts at 4 to skip the dot after the three-letter prefix.
         ' "IPM.Appointment.Custom" is cut to "IPM.Appointment".
         i = itemType.IndexOf(".", 4)
         If (i > 0) Then
-            m_entryType = itemType.Substring(0, i)
+            entryType = itemType.Substring(0, i)
         Else
-            m_entryType = itemType
+            entryType = itemType
         End If
 
-        m_itemType = m_entryType.ToLower()
-        If (m_itemType = "ipm.appointment") Then
+        lowerEntryType = entryType.ToLower()
+        If (lowerEntryType = "ipm.appointment") Then
             Return "IPF.Appointment"
-        ElseIf (m_itemType = "ipf.appointment") Then
+        ElseIf (lowerEntryType = "ipf.appointment") Then
             Return "IPF.Appointment"
-        ElseIf (m_itemType = "ipm.contact") Then
+        ElseIf (lowerEntryType = "ipm.contact") Then
             Return "IPF.Contact"
-        ElseIf (m_itemType = "ipf.contact") Then
+        ElseIf (lowerEntryType = "ipf.contact") Then
             Return "IPF.Contact"
-        ElseIf (m_itemType = "ipm.activity") Then
+        ElseIf (lowerEntryType = "ipm.activity") Then
             Return "IPF.Journal"
-        ElseIf (m_itemType = "ipm.journal") Then
+        ElseIf (lowerEntryType = "ipm.journal") Then
             Return "IPF.Journal"
-        ElseIf (m_itemType = "ipf.journal") Then
+        ElseIf (lowerEntryType = "ipf.journal") Then
             Return "IPF.Journal"
-        ElseIf (m_itemType = "ipm.note") Then
+        ElseIf (lowerEntryType = "ipm.note") Then
             Return "IPF.Note"
-        ElseIf (m_itemType = "ipf.note") Then
+        ElseIf (lowerEntryType = "ipf.note") Then
             Return "IPF.Note"
-        ElseIf (m_itemType = "ipm.post") Then
+        ElseIf (lowerEntryType = "ipm.post") Then
             Return "IPF.Note"
-        ElseIf (m_itemType = "ipf.post") Then
+        ElseIf (lowerEntryType = "ipf.post") Then
             Return "IPF.Note"
-        ElseIf (m_itemType = "ipm.stickynote") Then
+        ElseIf (lowerEntryType = "ipm.stickynote") Then
             Return "IPF.StickyNote"
-        ElseIf (m_itemType = "ipf.stickynote") Then
+        ElseIf (lowerEntryType = "ipf.stickynote") Then
             Return "IPF.StickyNote"
-        ElseIf (m_itemType = "ipm.task") Then
+        ElseIf (lowerEntryType = "ipm.task") Then
             Return "IPF.Task"
-        ElseIf (m_itemType = "ipf.task") Then
+        ElseIf (lowerEntryType = "ipf.task") Then
             Return "IPF.Task"
         Else
             Return "IPF.Note"
@@ -88,7 +88,6 @@ Public Module FTOutlookProviderHelper
     ''' errors are swallowed, so the hash then covers only the rows read so far plus FilterHash.
     ''' </summary>
     Public Function GetFolderHash(ByVal Folder As RDOFolder, ByVal FilterHash As String) As String
-        Dim sTime As Integer = Environment.TickCount
         Dim md5 As MD5 = System.Security.Cryptography.MD5.Create()
         Dim FolderHash As String = ""
         Try
@@ -169,8 +168,6 @@ Public Module FTOutlookProviderHelper
         End Try
 
         FolderHash = FolderHash & FilterHash
-
-        Dim eTime As Integer = Environment.TickCount - sTime
 
         ' Encoding.Default is the system ANSI code page, so the same text hashes to the same bytes
         ' only under the same code page.
@@ -264,38 +261,38 @@ Public Module FTOutlookProviderHelper
     ''' True only when the folder's store kind is skPublicFolders. Nothing or any error gives False.
     ''' </summary>
     Public Function GetIsExchange(ByRef RdoFolderLeft As RDOFolder) As Boolean
-        Dim issExchange As Boolean = False
+        Dim isExchange As Boolean = False
         Try
             If (RdoFolderLeft Is Nothing) Then
                 Return False
             End If
-            Dim firstStoreKind As TxStoreKind = RdoFolderLeft.Store.StoreKind
-            If ((TxStoreKind.skPublicFolders) = firstStoreKind) Then
-                issExchange = True
+            Dim storeKind As TxStoreKind = RdoFolderLeft.Store.StoreKind
+            If ((TxStoreKind.skPublicFolders) = storeKind) Then
+                isExchange = True
             End If
         Catch e As Exception
 
         End Try
-        Return issExchange
+        Return isExchange
     End Function
 
     ''' <summary>
     ''' Same rule as the folder overload, applied to the store directly.
     ''' </summary>
     Public Function GetIsExchange(ByRef Store As RDOStore) As Boolean
-        Dim issExchange As Boolean = False
+        Dim isExchange As Boolean = False
         Try
             If (Store Is Nothing) Then
                 Return False
             End If
-            Dim firstStoreKind As TxStoreKind = Store.StoreKind
-            If ((TxStoreKind.skPublicFolders) = firstStoreKind) Then
-                issExchange = True
+            Dim storeKind As TxStoreKind = Store.StoreKind
+            If ((TxStoreKind.skPublicFolders) = storeKind) Then
+                isExchange = True
             End If
         Catch e As Exception
 
         End Try
-        Return issExchange
+        Return isExchange
     End Function
 
 End Module

@@ -35,12 +35,12 @@ namespace JaldaRel.Helpers
 
                 int ulPos;
                 ulPos = errMsg.LastIndexOf("ulContext");
-                string lastWord;
+                string contextPart;
                 // A position of 0 is treated as not found, so a message starting with "ulContext"
                 // never sets the flag.
                 if (ulPos > 0)
                 {
-                    lastWord = errMsg.Substring(ulPos);
+                    contextPart = errMsg.Substring(ulPos);
                 }
                 else
                 {
@@ -49,9 +49,9 @@ namespace JaldaRel.Helpers
                 }
 
                 string[] words;
-                if (!String.IsNullOrEmpty(lastWord))
+                if (!String.IsNullOrEmpty(contextPart))
                 {
-                    words = lastWord.Split(new char[] { ' ' });
+                    words = contextPart.Split(new char[] { ' ' });
                 }
                 else
                 {
@@ -59,10 +59,10 @@ namespace JaldaRel.Helpers
                     return;
                 }
 
-                int ulErrCode;
+                int contextCode;
                 if (words.Length > 1)
                 {
-                    if (!int.TryParse(words[1], out ulErrCode))
+                    if (!int.TryParse(words[1], out contextCode))
                     {
                         PasswordProtected = false;
                         return;
@@ -75,8 +75,8 @@ namespace JaldaRel.Helpers
                 }
 
                 // Only these two context codes count as password protection.
-                List<int> errCodes = new List<int>() { 805700609, 805700610 };
-                if (ulErrCode > 0 && errCodes.Contains(ulErrCode))
+                List<int> passwordProtectedCodes = new List<int>() { 805700609, 805700610 };
+                if (contextCode > 0 && passwordProtectedCodes.Contains(contextCode))
                 {
                     PasswordProtected = true;
                 }

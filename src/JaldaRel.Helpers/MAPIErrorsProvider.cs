@@ -48,7 +48,7 @@ namespace JaldaRel.Helpers
         /// </summary>
         public static MAPIErrorsEnum GetMAPIError(Exception e)
         {
-            MAPIErrorsEnum result = result = MAPIErrorsEnum.Unknown;
+            MAPIErrorsEnum result = MAPIErrorsEnum.Unknown;
 
             try
             {
@@ -108,9 +108,9 @@ namespace JaldaRel.Helpers
                     break;
                 default:
                     if (logAsError)
-                        FTLog.Error(string.Format("MAPI Error:"), e);
+                        FTLog.Error("MAPI Error:", e);
                     else
-                        FTLog.Debug(string.Format("MAPI Error:"), e);
+                        FTLog.Debug("MAPI Error:", e);
                     break;
             }
         }

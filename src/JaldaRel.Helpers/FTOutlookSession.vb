@@ -20,12 +20,12 @@ Public Module FTOutlookSession
     ''' Cancelling the dialog rethrows, and any other error is rethrown as is.
     ''' </summary>
     Public Function LogonPSTStore(ByRef Session As RDOSession, ByVal FilePath As String, ByRef DisplayName As Object, Optional ByVal Password As String = "", Optional ByVal SavePassword As Boolean = False) As RDOStore
-        Dim m_Store As RDOStore = Nothing
+        Dim pstStore As RDOStore = Nothing
         Try
             If String.IsNullOrEmpty(Password) Then
-                m_Store = DirectCast(Session.LogonPstStore(FilePath, rdoStoreType.olStoreDefault, DisplayName, Missing.Value, Missing.Value), RDOStore)
+                pstStore = DirectCast(Session.LogonPstStore(FilePath, rdoStoreType.olStoreDefault, DisplayName, Missing.Value, Missing.Value), RDOStore)
             Else
-                m_Store = DirectCast(Session.LogonPstStore(FilePath, Missing.Value, DisplayName, Password, Missing.Value), RDOStore)
+                pstStore = DirectCast(Session.LogonPstStore(FilePath, Missing.Value, DisplayName, Password, Missing.Value), RDOStore)
                 ' Reached only after LogonPstStore succeeded, since a failure jumps to Catch. Only
                 ' working passwords are cached or saved.
                 AddPassword(FilePath, Password)
@@ -70,7 +70,7 @@ Public Module FTOutlookSession
                 Throw ex
             End If
         End Try
-        Return m_Store
+        Return pstStore
     End Function
 
     ''' <summary>

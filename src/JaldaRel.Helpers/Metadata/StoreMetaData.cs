@@ -354,11 +354,11 @@ namespace JaldaRel.Helpers.Metadata
             StoreMetaData destMeta = null;
 
             // Firstly, find the best matching path: filename
-            string destSimularPath = Path.Combine(rightRootPath, Path.GetFileName(srcStorePath));
+            string sameNamePath = Path.Combine(rightRootPath, Path.GetFileName(srcStorePath));
            
-            if (File.Exists(destSimularPath))
+            if (File.Exists(sameNamePath))
             {
-                destMeta = GetMetaDataForFile(destSimularPath, MetaDataLocation.NTFSStream | MetaDataLocation.MetaFile);
+                destMeta = GetMetaDataForFile(sameNamePath, MetaDataLocation.NTFSStream | MetaDataLocation.MetaFile);
                 if (null != destMeta)
                 {
                     if (ValidatePair(ref srcMetaData, ref destMeta))
@@ -423,11 +423,11 @@ namespace JaldaRel.Helpers.Metadata
             StoreMetaData destMeta = null;
 
             // Firstly, find the best matching path: filename
-            string destSimularPath = Path.Combine(rightRootPath, Path.GetFileName(srcStorePath));
+            string sameNamePath = Path.Combine(rightRootPath, Path.GetFileName(srcStorePath));
 
-            if (File.Exists(destSimularPath))
+            if (File.Exists(sameNamePath))
             {
-                destMeta = GetMetaDataForFile(destSimularPath, MetaDataLocation.NTFSStream | MetaDataLocation.MetaFile);
+                destMeta = GetMetaDataForFile(sameNamePath, MetaDataLocation.NTFSStream | MetaDataLocation.MetaFile);
 
                 if (null != destMeta)
                 {

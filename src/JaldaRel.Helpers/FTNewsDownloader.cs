@@ -14,7 +14,7 @@ namespace JaldaRel.Helpers
 {
     public class FTNewsDownloader : IDisposable
     {
-        private readonly WebClient wbc;
+        private readonly WebClient webClient;
         private string _fileName;
         private readonly Collection<FTAdStruct> imageList;
 
@@ -24,7 +24,7 @@ namespace JaldaRel.Helpers
 
         public FTNewsDownloader()
         {
-            wbc = new WebClient();
+            webClient = new WebClient();
             imageList = new Collection<FTAdStruct>();
         }
 
@@ -45,14 +45,14 @@ namespace JaldaRel.Helpers
             try
             {
                 Uri xmlPath = new Uri(url, UriKind.Absolute);
-                Stream isFile = wbc.OpenRead(xmlPath);
-                using (isFile)
+                Stream xmlStream = webClient.OpenRead(xmlPath);
+                using (xmlStream)
                 {
                     XmlDocument xmlData = new XmlDocument();
                     xmlData.XmlResolver = null;
-                    if (isFile != null)
+                    if (xmlStream != null)
                     {
-                        xmlData.Load(isFile);
+                        xmlData.Load(xmlStream);
                         XmlNode ads = xmlData.SelectSingleNode("Ads");
                         if (ads != null)
                         {
@@ -102,7 +102,7 @@ namespace JaldaRel.Helpers
         private MemoryStream DownloadImage(string url)
         {
             Uri link = new Uri(url, UriKind.Absolute);
-            Stream stream = wbc.OpenRead(link);
+            Stream stream = webClient.OpenRead(link);
             MemoryStream ms = new MemoryStream();
             MemoryStream output = new MemoryStream();
             byte[] buffer = new byte[32768];
@@ -119,7 +119,7 @@ namespace JaldaRel.Helpers
                         bw.Write(buffer, 0, bytesRead);
                         bw.Flush();
                     }
-                    output = addImageToStore(Path.GetFileName(link.LocalPath), ms);
+                    output = AddImageToStore(Path.GetFileName(link.LocalPath), ms);
                     bw.Close();
                 }
             }
@@ -130,7 +130,7 @@ namespace JaldaRel.Helpers
             return output;
         }
 
-        private static MemoryStream addImageToStore(string fileName, MemoryStream imageStream)
+        private static MemoryStream AddImageToStore(string fileName, MemoryStream imageStream)
         {
             
             try
@@ -189,7 +189,7 @@ namespace JaldaRel.Helpers
 
         public void Dispose()
         {
-            if (wbc != null) wbc.Dispose();
+            if (webClient != null) webClient.Dispose();
         }
     }
 

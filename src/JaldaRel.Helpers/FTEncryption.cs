@@ -9,8 +9,8 @@ namespace JaldaRel.Helpers
     public static class FTEncryption
     {
 
-        private static readonly byte[] IV = new[] { (byte)0x12, (byte)0x34, (byte)0x56,
-            (byte)0x78, (byte)0x90, (byte)0xAB, (byte)0xCD, (byte)0xEF };
+        private static readonly byte[] IV = new byte[] { 0x12, 0x34, 0x56,
+            0x78, 0x90, 0xAB, 0xCD, 0xEF };
         private static byte[] _sKey;
 
         public static string Encrypt(string text, string key)

@@ -19,7 +19,7 @@ namespace JaldaRel.Helpers
         {
             if (str.Length > length)
             {
-                str ="..". ToString() + str.Remove(0, str.Length - length);
+                str = ".." + str.Remove(0, str.Length - length);
             }
             return str;
         }

@@ -188,7 +188,7 @@ namespace JaldaRel.Helpers
             	// segment, sourceFolder becomes null and all deeper middle levels fall back to
             	// "IPF.Note".
             	RDOFolder sourceFolder = sourceStore.IPMRootFolder;
-            	RDOFolder folderToSkip = null;
+            	RDOFolder sourceSubfolder = null;
 
                 List<string> folders = new List<string>(folderPath.Split(new char[] { '\\' }, StringSplitOptions.RemoveEmptyEntries));
                 for (int i = 0; i < folders.Count; ++i)
@@ -205,7 +205,7 @@ namespace JaldaRel.Helpers
 
                     if (sourceFolder != null)
                     {
-                        folderToSkip = sourceFolder.Folders[folderName];
+                        sourceSubfolder = sourceFolder.Folders[folderName];
                     }
 
                     object currentFolderType = null;
@@ -217,7 +217,7 @@ namespace JaldaRel.Helpers
                     }
                     else
                     {
-                        currentFolderType = folderToSkip != null ? GetRdoFolderTypeFromItemType(folderToSkip.DefaultMessageClass) : "IPF.Note";
+                        currentFolderType = sourceSubfolder != null ? GetRdoFolderTypeFromItemType(sourceSubfolder.DefaultMessageClass) : "IPF.Note";
                     }
 
                     try
@@ -255,7 +255,7 @@ namespace JaldaRel.Helpers
                     destinationFolder = retVal;
                     // Advances the source cursor even when it is null, which keeps both walks on
                     // the same depth.
-                    sourceFolder = folderToSkip;
+                    sourceFolder = sourceSubfolder;
                 }
                 return retVal;
             }
@@ -1021,25 +1021,25 @@ namespace JaldaRel.Helpers
 
             try 
             {
-                MAPITable table1 = folder.Items.MAPITable;
+                MAPITable table = folder.Items.MAPITable;
                 // Only two columns are read per row, so the hash tracks those two property values
-                // for every item and nothing else. The values are cast to int because the column
-                // list is handed to COM as an object array of property tags.
-                ArrayList arrayList = new ArrayList { (int)0x30080040, (int)0x0E070003 };
-                table1.Columns = arrayList.ToArray();
-                table1.GoToFirst();
+                // for every item and nothing else. The column list is handed to COM as an object
+                // array of property tags.
+                ArrayList arrayList = new ArrayList { 0x30080040, 0x0E070003 };
+                table.Columns = arrayList.ToArray();
+                table.GoToFirst();
 
-				int rows_qtty;
+				int rowCount;
 
                 do
     			{
 					// Rows come in batches of up to 2000. The do/while ends on the first batch
 					// that is empty or null, so a folder of 4500 items takes 2000, 2000, 500 and
 					// then an empty read.
-					Array tableRows = (Array)table1.GetRows(2000);
-					rows_qtty = (tableRows != null) ? tableRows.GetLength(0) : 0;
+					Array tableRows = (Array)table.GetRows(2000);
+					rowCount = (tableRows != null) ? tableRows.GetLength(0) : 0;
     				
-					for (int j = 1; j <= rows_qtty; j++)
+					for (int j = 1; j <= rowCount; j++)
 					{
 						if (tableRows != null)
 						{
@@ -1054,7 +1054,7 @@ namespace JaldaRel.Helpers
 						}
 					}
     			}
-                while (rows_qtty > 0);
+                while (rowCount > 0);
             }
             catch (Exception)
             {
@@ -1301,19 +1301,19 @@ namespace JaldaRel.Helpers
                     }
                 }
                 //XOut trying to open already blocked psts
-                catch (System.Runtime.InteropServices.COMException col)
+                catch (System.Runtime.InteropServices.COMException comException)
                 {
                     // A COM error matching neither message is swallowed, so retVal stays null and
                     // the method returns null without setting the password flag.
-                    if (col.Message.Contains("MAPI_E_FAILONEPROVIDER"))
+                    if (comException.Message.Contains("MAPI_E_FAILONEPROVIDER"))
                     {
                         // This failure means the file is already open elsewhere. It becomes
                         // DestinationNotAvailableException, which LogonPSTStore rethrows.
-                        throw new DestinationNotAvailableException(col.Message);
+                        throw new DestinationNotAvailableException(comException.Message);
                     }
-                    else if (col.Message.Contains("MAPI_E_NOT_ENOUGH_DISK"))
+                    else if (comException.Message.Contains("MAPI_E_NOT_ENOUGH_DISK"))
                     {
-                        throw new FileSystem.FTDiskSpaceException(LogTexts.Errors_NewItemCopyDiskSpace, col);
+                        throw new FileSystem.FTDiskSpaceException(LogTexts.Errors_NewItemCopyDiskSpace, comException);
                     }
 
                 }
@@ -1777,12 +1777,12 @@ namespace JaldaRel.Helpers
         public static bool IsFolderHidden(ref RDOFolder rdoFolder)
         {
             bool? retVal;
-            MAPIUtils ap = new MAPIUtils();
+            MAPIUtils mapiUtils = new MAPIUtils();
             try
             {
                 // The property is read directly through MAPI. A folder without it yields null, so
                 // it counts as not hidden, the same as an error.
-                retVal = ap.HrGetOneProp(rdoFolder.MAPIOBJECT, 0x10F4000B /* PR_ATTR_HIDDEN */) as Nullable<Boolean>;
+                retVal = mapiUtils.HrGetOneProp(rdoFolder.MAPIOBJECT, 0x10F4000B /* PR_ATTR_HIDDEN */) as Nullable<Boolean>;
             }
             catch (Exception)
             {
@@ -1791,9 +1791,9 @@ namespace JaldaRel.Helpers
 
             // The helper is cleaned up and released on every path, because the reads above no
             // longer throw past this point.
-            ap.Cleanup();
-            FTComObjects.ReleaseComObject(ap);
-            ap = null;
+            mapiUtils.Cleanup();
+            FTComObjects.ReleaseComObject(mapiUtils);
+            mapiUtils = null;
 
             return retVal == true;
         }
