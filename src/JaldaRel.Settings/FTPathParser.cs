@@ -29,7 +29,7 @@ namespace JaldaRel.Settings
                 StringComparison.Ordinal) > -1;
             path = path.Trim(); // trim it to be sure that there are no spaces in the beginning or end
             // Empty pieces are dropped, so a share path's leading backslashes vanish here and are
-            // restored at line 46.
+            // restored with the root part below.
             IList<string> splittedPath = path.Split(new[] { @"\" }, StringSplitOptions.RemoveEmptyEntries).ToList();
             var index = 0;
             foreach (var part in splittedPath)
@@ -89,9 +89,9 @@ namespace JaldaRel.Settings
             var result = parsable;
 
             var environmentalVariables = RemoveDuplicates(ParseEnvironmentalVariable(parsable));
-            foreach (var var in environmentalVariables)
+            foreach (var variable in environmentalVariables)
             {
-                var cleanVarName = var.Replace("%", string.Empty);
+                var cleanVarName = variable.Replace("%", string.Empty);
                 // Lookup order is user scope, then process, then machine; the first non-empty
                 // value wins.
                 var value = Environment.GetEnvironmentVariable(cleanVarName, EnvironmentVariableTarget.User);
@@ -107,7 +107,7 @@ namespace JaldaRel.Settings
 
                 if (!string.IsNullOrEmpty(value))
                 {
-                    result = result.Replace(var, value);
+                    result = result.Replace(variable, value);
                 }
             }
 

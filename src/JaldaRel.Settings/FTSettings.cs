@@ -79,14 +79,12 @@ namespace JaldaRel.Settings
 
         public void Reload()
         {
-            var path = GetSettingsFilePath();
-            Reload(path);
+            Reload(GetSettingsFilePath());
         }
 
         public static bool ValidSettingsFile(string settingsFilePath)
         {
-            var ret = ReadFile(settingsFilePath);
-            return ret != null;
+            return ReadFile(settingsFilePath) != null;
         }
 
         public void DeleteConfig()
@@ -236,8 +234,8 @@ namespace JaldaRel.Settings
 
                     foreach (var profile in shared)
                     {
-                        var def = mergeCandidate.Profiles.First(x => x.Name.Equals(profile.Name, StringComparison.InvariantCultureIgnoreCase));
-                        MergePropsFromRemote(profile, def, typeof(SafePSTMonitor.Common.SpbClient.Data.Profile),
+                        var remoteProfile = mergeCandidate.Profiles.First(x => x.Name.Equals(profile.Name, StringComparison.InvariantCultureIgnoreCase));
+                        MergePropsFromRemote(profile, remoteProfile, typeof(SafePSTMonitor.Common.SpbClient.Data.Profile),
                             new List<string>());
                     }
 
@@ -291,17 +289,17 @@ namespace JaldaRel.Settings
                         // are appended.
                         if (localValue is List<Connection> && (localValue as List<Connection>).Any() && prop.Name.Equals("Connections"))
                         {
-                            var localConnetions = localValue as List<Connection>;
+                            var localConnections = localValue as List<Connection>;
                             var remoteConnections = remoteValue as List<Connection>;
 
-                            var same = remoteConnections.Where(x => localConnetions.Any(y => y.Type.Equals(x.Type)));
+                            var same = remoteConnections.Where(x => localConnections.Any(y => y.Type.Equals(x.Type)));
                             var separate =
                                 remoteConnections.Where(
-                                    x => !localConnetions.Any(y => y.Type.Equals(x.Type)));
+                                    x => !localConnections.Any(y => y.Type.Equals(x.Type)));
 
-                            localConnetions.RemoveAll(x => same.Any(y => y.Type.Equals(x.Type)));
-                            localConnetions.AddRange(same);
-                            localConnetions.AddRange(separate);
+                            localConnections.RemoveAll(x => same.Any(y => y.Type.Equals(x.Type)));
+                            localConnections.AddRange(same);
+                            localConnections.AddRange(separate);
                         }
                         else
                         {
@@ -2904,7 +2902,7 @@ namespace JaldaRel.Settings
             }
 
             var profiles = new List<SafePSTMonitor.Common.SpbClient.Data.Profile>();
-            var profile1 = new SafePSTMonitor.Common.SpbClient.Data.Profile();
+            var convertedProfile = new SafePSTMonitor.Common.SpbClient.Data.Profile();
 
             // Named from the destination path, or the placeholder when there is none; indexed
             // against existing profile names.
@@ -2912,52 +2910,52 @@ namespace JaldaRel.Settings
                 ? SafePSTMonitor.Common.SpbClient.Data.Profile.ValidateName(settings.DestinationPath)
                 : "*** Undefined Profile ***";
 
-            profile1.Name = NameHelper.GetIndexedName(name,
+            convertedProfile.Name = NameHelper.GetIndexedName(name,
                     settings.Profiles.Select(x => x.Name)
                         .ToList());
-            profile1.Disabled = false;
-            profile1.AdminEmail = settings.AdminEmail;
-            profile1.BackupType = settings.BackupType;
-            profile1.Connections = settings.Connections;
-            profile1.CreateDestinationPath = settings.CreateDestinationPath;
-            profile1.CreateNewPSTOnFileCopy = settings.CreateNewPSTOnFileCopy;
-            profile1.CreatePST = settings.CreatePST;
-            profile1.DeleteDeletedFolders = settings.DeleteDeletedFolders;
-            profile1.DeleteDeletedItems = settings.DeleteDeletedItems;
-            profile1.DeleteDeletedPSTFiles = settings.DeleteDeletedPSTFiles;
-            profile1.DestinationFolderCheck = settings.DestinationFolderCheck;
-            profile1.DestinationFolderCheckInterval = settings.DestinationFolderCheckInterval;
-            profile1.DestinationFolderRequiredSpace = settings.DestinationFolderRequiredSpace;
-            profile1.DestinationPath = settings.DestinationPath;
-            profile1.EnableHistoryBackup = settings.EnableHistoryBackup;
-            profile1.FailuresLimit = settings.FailuresLimit;
-            profile1.FileNameFilters = settings.FileNameFilters;
-            profile1.HistoryScheduling = settings.HistoryScheduling;
-            profile1.LimitBackupCount = settings.LimitBackupCount;
-            profile1.LimitBackupSpace = settings.LimitBackupSpace;
-            profile1.PSTToBackup = settings.PSTToBackup;
-            profile1.PasswordMode = settings.PasswordMode;
-            profile1.Scheduling = settings.Scheduling;
-            profile1.ServerLogPath = settings.ServerLogPath;
-            profile1.SkipFolders = settings.SkipFolders;
-            profile1.SkipNonLocalPSTs = settings.SkipNonLocalPSTs;
-            profile1.SourcePath = settings.SourcePath;
-            profile1.SyncCustomForms = settings.SyncCustomForms;
-            profile1.SyncInLastMonths = settings.SyncInLastMonths;
-            profile1.SyncInLastMonthsCalendar = settings.SyncInLastMonthsCalendar;
-            profile1.SyncInLastMonthsJournal = settings.SyncInLastMonthsJournal;
-            profile1.SyncInLastMonthsMails = settings.SyncInLastMonthsMails;
-            profile1.SyncInLastMonthsTasks = settings.SyncInLastMonthsTasks;
-            profile1.SyncPrivateItems = settings.SyncPrivateItems;
-            profile1.TruncateLogsTo = settings.TruncateLogsTo;
-            profile1.TruncateLogsWhenExceed = settings.TruncateLogsWhenExceed;
-            profile1.UseShadowCopy = settings.UseShadowCopy;
-            profile1.HideDestinationPath = settings.HideDestinationPath;
-            profile1.BackupFileExtension = settings.BackupFileExtension;
+            convertedProfile.Disabled = false;
+            convertedProfile.AdminEmail = settings.AdminEmail;
+            convertedProfile.BackupType = settings.BackupType;
+            convertedProfile.Connections = settings.Connections;
+            convertedProfile.CreateDestinationPath = settings.CreateDestinationPath;
+            convertedProfile.CreateNewPSTOnFileCopy = settings.CreateNewPSTOnFileCopy;
+            convertedProfile.CreatePST = settings.CreatePST;
+            convertedProfile.DeleteDeletedFolders = settings.DeleteDeletedFolders;
+            convertedProfile.DeleteDeletedItems = settings.DeleteDeletedItems;
+            convertedProfile.DeleteDeletedPSTFiles = settings.DeleteDeletedPSTFiles;
+            convertedProfile.DestinationFolderCheck = settings.DestinationFolderCheck;
+            convertedProfile.DestinationFolderCheckInterval = settings.DestinationFolderCheckInterval;
+            convertedProfile.DestinationFolderRequiredSpace = settings.DestinationFolderRequiredSpace;
+            convertedProfile.DestinationPath = settings.DestinationPath;
+            convertedProfile.EnableHistoryBackup = settings.EnableHistoryBackup;
+            convertedProfile.FailuresLimit = settings.FailuresLimit;
+            convertedProfile.FileNameFilters = settings.FileNameFilters;
+            convertedProfile.HistoryScheduling = settings.HistoryScheduling;
+            convertedProfile.LimitBackupCount = settings.LimitBackupCount;
+            convertedProfile.LimitBackupSpace = settings.LimitBackupSpace;
+            convertedProfile.PSTToBackup = settings.PSTToBackup;
+            convertedProfile.PasswordMode = settings.PasswordMode;
+            convertedProfile.Scheduling = settings.Scheduling;
+            convertedProfile.ServerLogPath = settings.ServerLogPath;
+            convertedProfile.SkipFolders = settings.SkipFolders;
+            convertedProfile.SkipNonLocalPSTs = settings.SkipNonLocalPSTs;
+            convertedProfile.SourcePath = settings.SourcePath;
+            convertedProfile.SyncCustomForms = settings.SyncCustomForms;
+            convertedProfile.SyncInLastMonths = settings.SyncInLastMonths;
+            convertedProfile.SyncInLastMonthsCalendar = settings.SyncInLastMonthsCalendar;
+            convertedProfile.SyncInLastMonthsJournal = settings.SyncInLastMonthsJournal;
+            convertedProfile.SyncInLastMonthsMails = settings.SyncInLastMonthsMails;
+            convertedProfile.SyncInLastMonthsTasks = settings.SyncInLastMonthsTasks;
+            convertedProfile.SyncPrivateItems = settings.SyncPrivateItems;
+            convertedProfile.TruncateLogsTo = settings.TruncateLogsTo;
+            convertedProfile.TruncateLogsWhenExceed = settings.TruncateLogsWhenExceed;
+            convertedProfile.UseShadowCopy = settings.UseShadowCopy;
+            convertedProfile.HideDestinationPath = settings.HideDestinationPath;
+            convertedProfile.BackupFileExtension = settings.BackupFileExtension;
             // Existing profiles, all disabled at this point, are kept before the new one.
             profiles.AddRange(settings.Profiles);
 
-            profiles.Add(profile1);
+            profiles.Add(convertedProfile);
 
             settings = mainProfile;
             settings.Profiles = profiles;
@@ -3077,9 +3075,7 @@ namespace JaldaRel.Settings
                 {
                     currentInfo.Create();
                 }
-                var path = Path.Combine(currentInfo.FullName, SettingsFileName);
-
-                return path;
+                return Path.Combine(currentInfo.FullName, SettingsFileName);
             }
             catch (Exception)
             {

@@ -90,7 +90,7 @@ namespace JaldaRel.Settings
         {
             List<string> result = new List<string>();
 
-            if (foldersToBackup is List<string> && foldersToBackup != null)
+            if (foldersToBackup is List<string>)
             {
                 result = foldersToBackup as List<string>;
             }
