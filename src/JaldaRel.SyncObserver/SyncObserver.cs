@@ -96,20 +96,20 @@ namespace JaldaRel.SyncObserver
                     return false;
                 }
 
+                RDOMail cachedItem = null;
                 RDOMail onlineItem = null;
-                RDOMail offlineItem = null;
                 bool needToSync = true;
                 // Items are handled round-robin; a failed online lookup puts the item back at the
                 // tail.
                 KeyValuePair<string, bool> item = syncItems.Dequeue();
                 try
                 {
-                    onlineItem = storeForSync.GetMessageFromID(item.Key);
-                    if (onlineItem != null)
+                    cachedItem = storeForSync.GetMessageFromID(item.Key);
+                    if (cachedItem != null)
                     {
                         try
                         {
-                            offlineItem = storeForSync.GetMessageFromID(item.Key, ONLINE_MODE);
+                            onlineItem = storeForSync.GetMessageFromID(item.Key, ONLINE_MODE);
                         }
                         catch
                         {
@@ -125,9 +125,9 @@ namespace JaldaRel.SyncObserver
                             syncItems.Enqueue(item);
                         }
 
-                        // When the online lookup threw, offlineItem is null, so the item stays
+                        // When the online lookup threw, onlineItem is null, so the item stays
                         // pending.
-                        needToSync = onlineItem == null || offlineItem == null;
+                        needToSync = cachedItem == null || onlineItem == null;
                     }
                     else
                     {
@@ -150,14 +150,14 @@ namespace JaldaRel.SyncObserver
                         dataBase.RemoveFromDatabase(item.Key);
                     }
 
+                    if (cachedItem != null)
+                    {
+                        FTComObjects.ReleaseComObject(cachedItem);
+                    }
+
                     if (onlineItem != null)
                     {
                         FTComObjects.ReleaseComObject(onlineItem);
-                    }
-
-                    if (offlineItem != null)
-                    {
-                        FTComObjects.ReleaseComObject(offlineItem);
                     }
                 }
 

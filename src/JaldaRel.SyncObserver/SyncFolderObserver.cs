@@ -84,8 +84,8 @@ namespace JaldaRel.SyncObserver
             }
 
             noResponseCounter++;
-            var seconds = MAX_NO_RESPONSE_TIME * 6;
-            if (noResponseCounter >= seconds)
+            var pollLimit = MAX_NO_RESPONSE_TIME * 6;
+            if (noResponseCounter >= pollLimit)
             {
                 noResponseStopOperation = true;
             }
@@ -98,21 +98,21 @@ namespace JaldaRel.SyncObserver
             // Items whose folder could not be resolved keep an empty value and are never checked,
             // so the loop waits on them until the timeout.
             var parentFolderIds = syncItems.Where(x => !string.IsNullOrEmpty(x.Value)).Select(x => x.Value).Distinct();
-            var syncedParentFolders = new Queue<string>();
+            var parentFoldersToCheck = new Queue<string>();
             foreach (var parentId in parentFolderIds)
             {
-                syncedParentFolders.Enqueue(parentId);
+                parentFoldersToCheck.Enqueue(parentId);
             }
 
             RDOFolder currentFolder = null;
             var currentSyncedItems = new List<string>();
-            while (syncedParentFolders.Any())
+            while (parentFoldersToCheck.Any())
             {
                 // Each folder has its own try, so a folder the server cannot open yet is reported
                 // and the folders after it are still checked.
                 try
                 {
-                    var currentId = syncedParentFolders.Dequeue();
+                    var currentId = parentFoldersToCheck.Dequeue();
                     // ONLINE_MODE opens the folder from the server rather than the local copy.
                     currentFolder = storeForSync.GetFolderFromID(currentId, ONLINE_MODE);
                     var allEntryIds = GetAllEntryIds(currentFolder);

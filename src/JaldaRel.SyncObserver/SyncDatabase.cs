@@ -18,7 +18,7 @@ namespace JaldaRel.SyncObserver
 
         public SyncDatabase(string DbPath)
         {
-            string _password = "";
+            string password = "";
             // Every ".db" in the path is replaced, not only a trailing extension, so
             // "C:\x.db\a.db" becomes "C:\x.syncDB\a.syncDB".
             DbPath = DbPath.Replace(".db", ".syncDB");
@@ -39,13 +39,13 @@ namespace JaldaRel.SyncObserver
 
             // With an empty password no Password key is written, so the file is opened
             // unencrypted.
-            if (string.IsNullOrEmpty(_password))
+            if (string.IsNullOrEmpty(password))
             {
                 ConnectionString = $"Data Source={DbPath};";
             }
             else
             {
-                ConnectionString = string.Format("Data Source={0};Password={1};", DbPath, _password);
+                ConnectionString = string.Format("Data Source={0};Password={1};", DbPath, password);
             }
 
             // Must run after the connection string is set; it throws DataBaseException if the
@@ -68,7 +68,7 @@ namespace JaldaRel.SyncObserver
         /// </summary>
         public bool IsLastSyncCompleted(string entryId)
         {
-            bool Synced = false;
+            bool synced = false;
             try
             {
                 // Each method disposes its connection when it returns, closing the file.
@@ -89,7 +89,7 @@ namespace JaldaRel.SyncObserver
                         {
                             if (sqliteDatareader.Read())
                             {
-                                Synced = sqliteDatareader.GetBoolean(0);
+                                synced = sqliteDatareader.GetBoolean(0);
                             }
                         }
                         cmd.Parameters.Clear();
@@ -103,7 +103,7 @@ namespace JaldaRel.SyncObserver
                 FTLog.Error("Fail retrieving last sync data. ", e);
             }
 
-            return Synced;
+            return synced;
         }
 
         /// <summary>
@@ -129,9 +129,8 @@ namespace JaldaRel.SyncObserver
                         {
                             // Selects rows whose isSynced is false, which are the items still
                             // pending.
-                            var comparer = false;
                             cmd.CommandText = @"SELECT entryID, isSynced FROM syncToExchange WHERE isSynced = @comparrer";
-                            cmd.Parameters.AddWithValue("@comparrer", comparer);
+                            cmd.Parameters.AddWithValue("@comparrer", false);
                         }
                         else
                         {
@@ -199,7 +198,7 @@ namespace JaldaRel.SyncObserver
             try
             {
                 // This lookup opens its own connection before the transaction below begins.
-                bool Synced = IsLastSyncCompleted(entryId);
+                bool synced = IsLastSyncCompleted(entryId);
 
                 using var sqlConnection = GetSqlConnection();
                 if (sqlConnection.State == System.Data.ConnectionState.Closed)
@@ -211,7 +210,7 @@ namespace JaldaRel.SyncObserver
                 {
                     using (var cmd = sqlConnection.CreateCommand())
                     {
-                        if (!Synced && !isSynced)
+                        if (!synced && !isSynced)
                         {
                             cmd.CommandText = @"DELETE FROM syncToExchange WHERE entryID = @entryId";
                             cmd.Parameters.AddWithValue("@entryId", entryId);
@@ -219,14 +218,14 @@ namespace JaldaRel.SyncObserver
                             cmd.Parameters.Clear();
                             cmd.CommandText = @"INSERT INTO syncToExchange (entryID, isSynced) VALUES (@entryId, @isSynced)";
                         }
-                        else if (!Synced & isSynced)
+                        else if (!synced & isSynced)
                         {
                             cmd.CommandText = @"DELETE FROM syncToExchange WHERE entryID = @entryId";
                         }
 
                         // Only the INSERT text uses @isSynced, so the parameter is added only in
                         // that case.
-                        if (!Synced && !isSynced)
+                        if (!synced && !isSynced)
                         {
                             cmd.Parameters.AddWithValue("@isSynced", isSynced);
                         }
@@ -255,18 +254,18 @@ namespace JaldaRel.SyncObserver
             {
                 // The lookup never sets FilePath, so the FilePath comparison below holds only when
                 // stats.FilePath is null.
-                var prevstats = GetDiscoveredFileStats(stats.FilePath);
-                var prevStatsExists = !string.IsNullOrEmpty(prevstats.Id);
+                var prevStats = GetDiscoveredFileStats(stats.FilePath);
+                var prevStatsExists = !string.IsNullOrEmpty(prevStats.Id);
                 if (prevStatsExists)
                 {
                     if (
-                        stats.FilePath == prevstats.FilePath
+                        stats.FilePath == prevStats.FilePath
                         &&
-                        stats.FileSizeInMB == prevstats.FileSizeInMB
+                        stats.FileSizeInMB == prevStats.FileSizeInMB
                         &&
-                        stats.AccountName == prevstats.AccountName
+                        stats.AccountName == prevStats.AccountName
                         &&
-                        stats.IsConnectedToOutlook == prevstats.IsConnectedToOutlook
+                        stats.IsConnectedToOutlook == prevStats.IsConnectedToOutlook
                         )
                     {
                         return;
