@@ -225,8 +225,8 @@ namespace JaldaRel.StoreProvider
             if (FilterManager.Filters[srcStorePath] != null) folders = FilterManager.Filters[srcStorePath].Folders;
             else folders = new List<Folder>();
 
-            // noFilters is true only when all filters are off and this store has no folder filter. Only
-            // then may the backup be made by a whole-file copy.
+            // noFilters is true only when all filters are off and this store has no folder filter.
+            // Only then may the backup be made by a whole-file copy.
             bool noFilters = AllFiltersOff && folders.Count == 0;
             // The database hash and the file-time hash are both taken before the file times are
             // locked and before any session opens the store. They are compared further down to

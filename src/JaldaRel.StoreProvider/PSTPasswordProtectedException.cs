@@ -54,11 +54,11 @@ namespace JaldaRel.StoreProvider
                     this.PasswordProtected = false;
                     return;
                 }
-                int mapiErrNumber;
+                int contextCode;
                 if (words.Length > 1)
                 {
                     // parse error code number
-                    if (!int.TryParse(words[1], out mapiErrNumber))
+                    if (!int.TryParse(words[1], out contextCode))
                     {
                         this.PasswordProtected = false;
                         return;
@@ -71,10 +71,10 @@ namespace JaldaRel.StoreProvider
                     return;
                 }
 
-                List<int> passErrors = new List<int>() { 805700609, 805700610 };
+                List<int> passwordProtectedCodes = new List<int>() { 805700609, 805700610 };
                 // Only these two codes mark a store file as password protected; the
                 // greater-than-zero check adds nothing because both listed codes are positive.
-                if (mapiErrNumber > 0 && passErrors.Contains(mapiErrNumber))
+                if (contextCode > 0 && passwordProtectedCodes.Contains(contextCode))
                 {
                     this.PasswordProtected = true;
 
